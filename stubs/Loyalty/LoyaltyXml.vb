@@ -166,6 +166,13 @@ Namespace Calrevel.Stubs.Loyalty
             Return obj
         End Function
 
+        ''' <summary>Copies each simple read/write property of a member but those named in except.</summary>
+        Public Sub CopyFields(source As LoyaltyMember, target As LoyaltyMember, ParamArray except As String())
+            For Each p In SimpleProperties(GetType(LoyaltyMember))
+                If Not except.Contains(p.Name, StringComparer.OrdinalIgnoreCase) Then p.SetValue(target, p.GetValue(source, Nothing), Nothing)
+            Next
+        End Sub
+
         Public Function ParamElement(name As String, value As String) As XElement
             Return New XElement("Param", New XAttribute("Name", name), If(value, ""))
         End Function
