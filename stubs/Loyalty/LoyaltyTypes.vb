@@ -56,7 +56,8 @@ Namespace Calrevel.Loyalty.Interpreter
                 Return (FirstName & " " & LastName).Trim()
             End Get
             Set(value As String)
-                _fullName = If(value, "")
+                ' A name equal to first and last name is not kept, so that it follows them.
+                _fullName = If(value = (FirstName & " " & LastName).Trim(), "", If(value, ""))
             End Set
         End Property
 

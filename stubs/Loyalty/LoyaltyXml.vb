@@ -110,7 +110,8 @@ Namespace Calrevel.Stubs.Loyalty
             Dim el As New XElement("Member")
             For Each p In SimpleProperties(GetType(LoyaltyMember))
                 If p.Name = "Password" AndAlso Not includePassword Then Continue For
-                el.Add(ParamElement(If(p.Name = "Password", "MemberPassword", p.Name), FormatValue(p.GetValue(m, Nothing))))
+                Dim v As String = FormatValue(p.GetValue(m, Nothing))
+                If v <> "" Then el.Add(ParamElement(If(p.Name = "Password", "MemberPassword", p.Name), v))
             Next
             el.Add(New XElement("Balances", m.BalanceList.Select(Function(b) ObjectElement("Balance", b))))
             el.Add(New XElement("Messages", m.MessageList.Select(Function(x) ObjectElement("Message", x))))
