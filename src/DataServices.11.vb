@@ -101,16 +101,16 @@ Partial Public NotInheritable Class DataServices
         End Try
     End Sub
 
-    Friend Function GetTicketTypeListForLoyaltyMember(ByVal loyaltyMember As LoyaltyMember, ByVal cinemaId As String, ByVal sessionId As Integer) As IEnumerable(Of TicketType)
+    Friend Function GetTicketTypeListForLoyaltyMember(ByVal loyaltyMember As LoyaltyMember, ByVal cinemaId As String, ByVal sessionId As Integer) As IEnumerable(Of Calrevel.Loyalty.Interpreter.TicketType)
         ' The outcome argument is a literal, so anything the overload writes back to it is
         ' discarded.
         GetTicketTypeListForLoyaltyMember = Me.GetTicketTypeListForLoyaltyMember(loyaltyMember, cinemaId, sessionId, String.Empty)
     End Function
 
-    Friend Function GetTicketTypeListForLoyaltyMember(ByVal loyaltyMember As LoyaltyMember, ByVal cinemaId As String, ByVal sessionId As Integer, ByRef outcome As String) As IEnumerable(Of TicketType)
+    Friend Function GetTicketTypeListForLoyaltyMember(ByVal loyaltyMember As LoyaltyMember, ByVal cinemaId As String, ByVal sessionId As Integer, ByRef outcome As String) As IEnumerable(Of Calrevel.Loyalty.Interpreter.TicketType)
         ' A missing member yields an empty list rather than Nothing.
         If loyaltyMember Is Nothing Then
-            Return New List(Of TicketType)
+            Return New List(Of Calrevel.Loyalty.Interpreter.TicketType)
         End If
 
         ' Row 0 holds the parameter names and row 1 their values, with one column per parameter.
@@ -137,13 +137,13 @@ Partial Public NotInheritable Class DataServices
         End If
         cinemaLoyaltyCode = Me.GetCinemaLoyaltyCode(cinemaId, outcome)
 
-        Dim ticketTypes As IEnumerable(Of TicketType)
+        Dim ticketTypes As IEnumerable(Of Calrevel.Loyalty.Interpreter.TicketType)
         Try
             ' Date.Now is local server time, matching the local session start read above.
-            ticketTypes = loyaltyMember.GetTicketTypeListForMember(sessionStartLocal, Date.Now, cinemaLoyaltyCode, chainCode, movieCode, formatCode, LoyaltyMember.SortType.Descending).Cast(Of TicketType)()
+            ticketTypes = loyaltyMember.GetTicketTypeListForMember(sessionStartLocal, Date.Now, cinemaLoyaltyCode, chainCode, movieCode, formatCode, LoyaltyMember.SortType.Descending).Cast(Of Calrevel.Loyalty.Interpreter.TicketType)()
         Catch ex As Exception
             Utility.ErrorMgr(ErrHandler.Severity.remResolve, ex.Message, "DataServices.GetTicketTypeListForLoyaltyMember")
-            ticketTypes = New List(Of TicketType)
+            ticketTypes = New List(Of Calrevel.Loyalty.Interpreter.TicketType)
         End Try
 
         ' Duplicates are removed using TicketType's own equality.

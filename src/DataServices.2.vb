@@ -16,7 +16,7 @@ Partial Public NotInheritable Class DataServices
 
 #Region " Sql / Results / Update Methods (Internal) "
 
-    Friend Function ExecuteCmd(ByVal SProcName As String, ByVal Parameters As Specialized.NameValueCollection, ByVal ExistTransaction As SqlClient.SqlTransaction, ByRef Outcome As String) As Integer
+    Friend Overloads Function ExecuteCmd(ByVal SProcName As String, ByVal Parameters As Specialized.NameValueCollection, ByVal ExistTransaction As SqlClient.SqlTransaction, ByRef Outcome As String) As Integer
         'Executes a stored procedure with UpdateParameters collection
 
         Dim cm As New SqlCommand()
@@ -90,7 +90,7 @@ Partial Public NotInheritable Class DataServices
     ''' Only the connection is replaced. The command type, text, parameters and transaction set by
     ''' the caller are used as they are.
     ''' </summary>
-    Friend Function ExecuteCmd(ByRef InCmd As SqlClient.SqlCommand, ByRef Outcome As String) As Integer
+    Friend Overloads Function ExecuteCmd(ByRef InCmd As SqlClient.SqlCommand, ByRef Outcome As String) As Integer
         'Executes a stored procedure from sql command object
 
         Outcome = OUT_OK

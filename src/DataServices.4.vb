@@ -62,8 +62,8 @@ Partial Public NotInheritable Class DataServices
         Dim NewRow As DataRow
         Dim dsAllTickets As DataSet
         Dim objLoyaltyMember As LoyaltyMember = Nothing
-        Dim LoyalityTicketItem As TicketType = Nothing
-        Dim loyaltyTicketTypes As IEnumerable(Of TicketType) = Nothing
+        Dim LoyalityTicketItem As Calrevel.Loyalty.Interpreter.TicketType = Nothing
+        Dim loyaltyTicketTypes As IEnumerable(Of Calrevel.Loyalty.Interpreter.TicketType) = Nothing
 
         Dim sCurrency As String
         Dim sSearchString As String = "|"
@@ -557,7 +557,6 @@ Partial Public NotInheritable Class DataServices
         Dim lHashtable As Hashtable
         Dim lsOut As String = ""
         Dim liResultsCount As Integer
-        Dim loCin As Cinema
         Dim lsAllowLoyalty As String = ""
 
         Try

@@ -36,8 +36,6 @@ Partial Public NotInheritable Class DataServices
     Private msConfigUtilAppName As String = ""
     Private ReadOnly _invariantCulture As Object = CultureInfo.InvariantCulture
     Private ReadOnly _dataSetCache As Global.Calrevel.Web.Caching.ICache(Of DataSet) = New Global.Calrevel.Web.Caching.MemoryCache(Of DataSet)()
-
-    Public Property ConnectionString As String
 #End Region
 
 #Region "Outcome Constants"
@@ -602,7 +600,7 @@ Partial Public NotInheritable Class DataServices
     ''' is error 1205, which is SQL Server's deadlock-victim error, so that the caller can
     ''' retry.
     ''' </summary>
-    Private Sub HandleDataException(ByVal excSQL As SqlException, ByVal METHOD As String, ByRef IsDeadlock As Boolean, ByVal SQLStmt As String)
+    Private Sub HandleDataException(ByVal excSQL As SqlException, ByVal METHOD As String, Optional ByRef IsDeadlock As Boolean = False, Optional ByVal SQLStmt As String = "")
         Dim objError As SqlError
         Dim sMsg As String = ""
         ' The flag is cleared first, so a value left over from an earlier call cannot report a

@@ -215,7 +215,7 @@ Public Class OfflineTask
         Dim strCinemaId As String = ""
         Dim strTransIDTemp As String
         Dim vsss As ISalesSrvrProxy = Nothing
-        Dim order As Calrevel.SalesServer.Client.UI.Windows.Order = Nothing
+        Dim order As Order = Nothing
         Dim blnFail As Boolean
         Dim blnPopulated As Boolean
         Dim UserName As String = ""
@@ -366,7 +366,7 @@ Public Class OfflineTask
         Dim OrderData As DataSet = Nothing
         Dim rc As Integer = -1
         Dim cmdSQL As String = ""
-        Dim order As Calrevel.SalesServer.Client.UI.Windows.Order = Nothing
+        Dim order As Order = Nothing
         Dim payments() As PaymentData = Nothing
         Dim paymentCount As Integer = 0
         Dim UserName As String = ""
@@ -441,7 +441,7 @@ Public Class OfflineTask
             g = Guid.NewGuid
             ' "N" format gives 32 hex digits without hyphens, so each upload gets its own order
             ' ID.
-            order = New Calrevel.SalesServer.Client.UI.Windows.Order(g.ToString("N"), Me.m_strAppID, ErrMsg, False)
+            order = New Order(g.ToString("N"), Me.m_strAppID, ErrMsg, False)
             ' Set before LoadExistingBooking so the reload runs in offline-upload mode.
             order.IsOfflineUpload = True
             If Not order.LoadExistingBooking(intOrderHistoryID, ErrMsg) Then

@@ -53,10 +53,8 @@ Partial Public Class Order
         Dim dsParam(,) As String
         Dim bSinglePrintStream As Boolean = True
         Dim dtShowDateTime As DateTime
-        Dim htblTicketType As Dictionary(Of String, Calrevel.Core.Seating.TicketType)
-        Dim htblFdTicketType As Dictionary(Of String, Calrevel.Core.Seating.FoodBeverage)
-        Dim oTicket As Calrevel.Core.Seating.TicketType
-        Dim oFood As Calrevel.Core.Seating.FoodBeverage
+        Dim htblTicketType As Dictionary(Of String, TicketType)
+        Dim oTicket As TicketType
         Dim oForPrintErrors As Object = Nothing
         Dim oField(6) As Object
         Dim sprintTemplateFilePath As String = ""

@@ -59,10 +59,10 @@ Partial Public Class Order
             With cnCinema
                 ' Set Parameters and Process
                 InitVSSParams(VSSParams)
-                VSSParams.Param1() = CStr(BookingNumber)
+                VSSParams.Param1 = CStr(BookingNumber)
                 ' The voucher flag travels as a pipe-delimited name=value pair in the second
                 ' parameter.
-                VSSParams.Param2() = If(GetVoucherStatus, "|GetVoucherStatus=Y|", "|GetVoucherStatus=N|")
+                VSSParams.Param2 = If(GetVoucherStatus, "|GetVoucherStatus=Y|", "|GetVoucherStatus=N|")
                 iReturn = .ExecVSSCmd("", "GetBookingRefundStatus", VSSParams, sReturned, Outcome)
 
                 ' Process Results
@@ -583,7 +583,7 @@ Partial Public Class Order
                 InitVSSParams(VSSParams)
 
                 ' Set Cinema Booking Number
-                VSSParams.Param1() = CStr(iCalrevelBookingNum)
+                VSSParams.Param1 = CStr(iCalrevelBookingNum)
 
                 ' Issue Cancel Unpaid Booking Command
                 lErrNo = .ExecVSSCmd(CinemaConvName, "CancelUnpaidBooking", VSSParams, VSSOutput, Outcome)

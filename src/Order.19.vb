@@ -614,7 +614,7 @@ Partial Public Class Order
 
         Const METHOD_NAME As String = "Order.ExecuteLoyaltyRequest"
         ' A new proxy is created for each request and disposed in Finally on every path.
-        Dim SalesSrvrProxy As ISalesSrvrProxy = Seating.SalesSrvrProxy.CreateProxy(msConfigUtilAppName, msConnectionString, msUserID, _enableSalesServerDecompression)
+        Dim SalesSrvrProxy As ISalesSrvrProxy = Global.Calrevel.Connect.WebClient.SalesSrvrProxy.CreateProxy(msConfigUtilAppName, msConnectionString, msUserID, _enableSalesServerDecompression)
         Dim vssParams As Utility.VSSParameters = Nothing
         Dim lReturn As Long
         Dim sResponse As String

@@ -805,7 +805,7 @@ Partial Public Class Order
             Return Nothing
         End If
 
-        Dim client As Clients.CardWalletClient = New Clients.CardWalletClient(moData)
+        Dim client As CardWalletClient = New CardWalletClient(moData)
 
         Dim memberId = LoyaltyMemberData.MemberID
         ' Cards are looked up by the loyalty member id, stored as a loyalty user id.

@@ -166,7 +166,7 @@ Partial Public Class Order : Implements IDisposable
 
         Dim moUtilComLogin As New Utility.VSSParameters
         Dim mnVSSReturnCode As Integer
-        Dim moSalesSrvrProxy As redmpBR.ISalesSrvrProxy
+        Dim moSalesSrvrProxy As ISalesSrvrProxy
         Dim OutParams As String = "", exeName As String = ""
 
 
@@ -301,7 +301,7 @@ Partial Public Class Order : Implements IDisposable
 
         Dim moUtilParams As New Utility.VSSParameters, paramList(1, 1) As String
         Dim loException As Exception, venVssCode As Integer
-        Dim loSession As Session, moSalesSrvrProxy As redmpBR.ISalesSrvrProxy
+        Dim loSession As Session, moSalesSrvrProxy As ISalesSrvrProxy
 
         Dim CancelSessionOutParams As String = ""
 
@@ -466,7 +466,7 @@ Partial Public Class Order : Implements IDisposable
         Dim retVal As Integer, mbExistingBookedSeats As Boolean = False
         Dim loException As Exception
 
-        Dim moSalesSrvrProxy As redmpBR.ISalesSrvrProxy = _
+        Dim moSalesSrvrProxy As ISalesSrvrProxy = _
             SalesSrvrProxy.CreateProxy(msConfigUtilAppName, _
                  msConnectionString, _
                  msUserID, _

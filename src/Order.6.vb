@@ -834,7 +834,7 @@ Partial Public Class Order
 
         Dim concessionList As List(Of Concession) = moConcessions.Cast(Of Concession)().ToList()
 
-        Return concessionList.Any(Function(concession As Concession) concession.PaidMembershipActivation)
+        Return concessionList.Any(Function(concession As Concession) concession.IsLoyaltyMembershipActivation)
 
     End Function
 

@@ -595,10 +595,6 @@ Partial Public Class Order : Implements IDisposable
 
     Public Property BookingFeeOverride As Integer?
 
-    Public Enum BookingType
-        Legacy
-        Cart
-    End Enum
     Public Property BookingMode As BookingType = BookingType.Legacy
 
     Public Property OrderHistoryId As Integer

@@ -38,7 +38,7 @@ Partial Public Class Order
     ''' Return params are -
     '''  RefundableValueInCents is a value in Cents that the consumer can currently refund in the order, which can include type and purpose refundability.
     ''' </summary>
-    Shared Function QueryBookingRefund(ByVal iCalrevelTransNum As Integer, ByVal RefundBookingFee As Boolean, ByVal RefundInventory As Boolean, _
+    Shared Overloads Function QueryBookingRefund(ByVal iCalrevelTransNum As Integer, ByVal RefundBookingFee As Boolean, ByVal RefundInventory As Boolean, _
                                   ByRef RefundableValueInCents As Int64, _
                                   ByVal RefundItemSequence As String(), ByVal IsPriorDayRefund As Boolean, _
                                   ByVal CinemaID As String, ByVal ClientID As String, ByVal AppId As String, _
@@ -350,7 +350,7 @@ Partial Public Class Order
                                     If ParseBooking(refundStatusBookingXml, bookingElements, bookingItems, refundStatusCardNumber, refundStatusCardToken) Then
 
                                         'Verify Masked Value
-                                        Dim refundLogger As New Calrevel.Web.Logger(AppId, False)
+                                        Dim refundLogger As New Logger(AppId, False)
                                         Dim maskedCardService As IMaskedCardVerification = New MaskedMaskedCardVerification(refundLogger)
 
                                         If maskedCardService.IsMaskedCardNumberMatchToFullCardNumber(PayCardNumber, refundStatusCardNumber) = False Then

@@ -146,7 +146,7 @@ Public NotInheritable Class Tickets
     End Function
 
     Public Function Add(sTicketType As String, Qty As Integer, TicketPriceCents As Int64, AreaCategorySequenceNumber As Integer, VoucherBarcode As String, ConsiderLoyalty As Boolean, IsSeatAllocationOn As Boolean) As Integer
-        Return If(Add(sTicketType, Qty, TicketPriceCents, AreaCategorySequenceNumber, VoucherBarcode, False, IsSeatAllocationOn, False) = 0, -1, 0)
+        Return Add(sTicketType, Qty, TicketPriceCents, AreaCategorySequenceNumber, VoucherBarcode, False, IsSeatAllocationOn, False)
     End Function
 
     ''' <summary>

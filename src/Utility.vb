@@ -32,6 +32,38 @@ Public Module Utility
         LOGGING
     End Enum
 
+    ''' <summary>
+    ''' Error numbers passed to ErrorMgr by where the error came from or how grave it is.
+    ''' </summary>
+    Public Enum AppId
+        WEB_CLIENT = 0
+    End Enum
+
+    Public Enum ErrSeverity
+        WARNING = 1
+    End Enum
+
+    Public Enum ErrSource
+        DB = ERR_DB_ERROR
+    End Enum
+
+    Public Enum ErrorTypes
+        CALREVELError = ERR_VB_ERROR
+    End Enum
+
+    Public NotInheritable Class ErrHandler
+        Public Enum Severity
+            remResolve = 2
+        End Enum
+    End Class
+
+    ''' <summary>
+    ''' Return codes of the Sales Server's typed replies.
+    ''' </summary>
+    Public Enum ReturnCodes
+        Success = VSS_OK
+    End Enum
+
 
 #End Region
 
@@ -39,6 +71,9 @@ Public Module Utility
 
 
     Public Const EXEC_OK = 0 ' Execution Successful Code
+    Public Const NO_ERROR As Integer = EXEC_OK
+    Public Const errMssgCode As Integer = ERR_DB_ERROR
+    Public Const MSSQL2005_DEADLOCK_RETURN_VALUE As Integer = -1205
     Public Const ERR_VSS_UNREACHABLE = -1 ' VSS unreachable
     Public Const ERR_DB_ERROR = -2 ' Error updating the database
     Public Const ERR_VB_ERROR = -3 ' Visual Basic error encountered

@@ -398,7 +398,7 @@ Namespace Services
         Private Function GetRefundableSequenceStringList(transaction As Transaction) As String()
             ' Sequence numbers are sent as strings, in the transaction's own order.
             Return (From sequence In transaction.RefundableSequence
-                   Select sequence.ToString()).ToArray()
+                   Select Value = sequence.ToString()).ToArray()
         End Function
 
 

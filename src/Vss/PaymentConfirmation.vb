@@ -7,7 +7,7 @@ Public Class PaymentConfirmation
     ''' <summary>
     ''' A PaymentValueinCents of zero means the amount stored in PayData is sent instead.
     ''' </summary>
-    Public Shared Function ConfirmPayment(ByVal transIdTemp As String, ByVal bookingType As visVSSProxy.DataTypes.BookingType, ByVal BookingName As String, ByVal PaymentValueinCents As Integer, ByRef PayData As EL.PaymentData, ByVal cinemaAllowsVoucherRedemption As Boolean, ByVal CardNumber As String, ByVal CardType As String, ByVal CardExpiryMonth As String, ByVal CardExpiryYear As String, ByVal PaymentExtraParams As Hashtable, ByVal CardHash As String, ByVal userLanguageTag As String, ByVal vssClient As visVSSProxy.IVSSClient, CustomerPhone As String, CustomerEmail As String, PickupComments As String, CustomerPickupName As String) As visVSSProxy.ExtendedVSSResponse
+    Public Shared Function ConfirmPayment(ByVal transIdTemp As String, ByVal bookingType As visVSSProxy.DataTypes.BookingType, ByVal BookingName As String, ByVal PaymentValueinCents As Integer, ByRef PayData As PaymentData, ByVal cinemaAllowsVoucherRedemption As Boolean, ByVal CardNumber As String, ByVal CardType As String, ByVal CardExpiryMonth As String, ByVal CardExpiryYear As String, ByVal PaymentExtraParams As Hashtable, ByVal CardHash As String, ByVal userLanguageTag As String, ByVal vssClient As visVSSProxy.IVSSClient, CustomerPhone As String, CustomerEmail As String, PickupComments As String, CustomerPickupName As String) As visVSSProxy.ExtendedVSSResponse
         Dim vssreply As visVSSProxy.ExtendedVSSResponse
 
         ' Confirm payment (blocked)? (Not using ticket buttons stuff in Skin object)
@@ -29,7 +29,7 @@ Public Class PaymentConfirmation
     ''' Builds a KEY|value| list. Card and expiry arguments take precedence, and an empty argument
     ''' falls back to the PayData value.
     ''' </summary>
-    Private Shared Function BuildPaymentOkPaymentDataString(ByVal CardNumber As String, ByRef PayData As EL.PaymentData, ByVal BookingName As String, ByVal CardType As String, ByVal CardExpiryMonth As String, ByVal CardExpiryYear As String, ByVal PaymentExtraParams As Hashtable, ByVal CardHash As String, ByVal userLanguageTag As String, CustomerPhone As String, CustomerEmail As String, PickupComments As String, CustomerPickupName As String) As String
+    Private Shared Function BuildPaymentOkPaymentDataString(ByVal CardNumber As String, ByRef PayData As PaymentData, ByVal BookingName As String, ByVal CardType As String, ByVal CardExpiryMonth As String, ByVal CardExpiryYear As String, ByVal PaymentExtraParams As Hashtable, ByVal CardHash As String, ByVal userLanguageTag As String, CustomerPhone As String, CustomerEmail As String, PickupComments As String, CustomerPickupName As String) As String
 
         Dim PaymentOkPaymentData As New StringBuilder
         Dim contained_formatted_expirydate As Boolean

@@ -650,4 +650,14 @@ Namespace WebVSS
             End Get
         End Property
     End Class
+    Public Delegate Sub GetVersionCompletedEventHandler(ByVal sender As Object, ByVal e As GetVersionCompletedEventArgs)
+
+    Public Delegate Sub GetVersion1CompletedEventHandler(ByVal sender As Object, ByVal e As GetVersion1CompletedEventArgs)
+
+    Public Delegate Sub ExecuteCompletedEventHandler(ByVal sender As Object, ByVal e As ExecuteCompletedEventArgs)
+
+    Public Delegate Sub Execute1CompletedEventHandler(ByVal sender As Object, ByVal e As Execute1CompletedEventArgs)
+
+    Public Delegate Sub Execute2CompletedEventHandler(ByVal sender As Object, ByVal e As Execute2CompletedEventArgs)
+
 End Namespace

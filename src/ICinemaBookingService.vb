@@ -1,0 +1,33 @@
+''' <summary>
+''' Questions about a booking that only the cinema can answer.
+''' </summary>
+Public Interface ICinemaBookingService
+    Function AllItemsRefunded(ByVal request As CinemaBookingRequest) As Boolean
+End Interface
+
+''' <summary>
+''' Asks the cinema for the booking's refund status (Order.GetBookingRefundStatus) and answers
+''' whether every ticket and concession of it is refunded.
+''' </summary>
+Public Class CinemaBookingService
+    Implements ICinemaBookingService
+
+    Private ReadOnly _connectionString As String
+
+    Public Sub New(ByVal connectionString As String)
+        _connectionString = connectionString
+    End Sub
+
+    Public Function AllItemsRefunded(ByVal request As CinemaBookingRequest) As Boolean Implements ICinemaBookingService.AllItemsRefunded
+        Dim outcome As String = ""
+        Dim bookingXml As String = ""
+        Dim tickets As Ticket() = Nothing
+        Dim concessions As Concession() = Nothing
+        If Order.GetBookingRefundStatus(CInt(request.BookingNumber), request.CinemaId, request.ClientId, request.AppId, outcome,
+                                        bookingXml, tickets, concessions, _connectionString, request.CheckVoucherStatus) <> 0 Then
+            Return False
+        End If
+        Return (tickets Is Nothing OrElse tickets.All(Function(t) t.IsRefunded)) AndAlso
+               (concessions Is Nothing OrElse concessions.All(Function(c) c.IsRefunded))
+    End Function
+End Class
