@@ -18,15 +18,16 @@
 ' expired, 9 unknown request type, 99 error.
 '
 ' Seed (for the example and the tests):
-'   member 1000001, card 6001000000000001, club 1 ("Gold Club"), user name "testmember",
-'   password "Passw0rd!", email "member@example.com", Test Member, activated;
+'   member 900000001 (the loyalty member number of db/90_data.sql's web member), card
+'   6001000000000001, club 1 ("Gold Club"), user name "testmember", password "secret",
+'   email "member@example.com", Test Member, activated;
 '   balance type 1 "Points" with 2500 points (history: one EARN of 2500);
 '   recognitions: ticket R-TKT-A001 on ticket type A001 (half price, 100 points, 4 left),
-'   concession R-CON-I001 on item I001 (free, 500 points, 2 left; also a reward item),
+'   concession R-CON-0001 on item 0001 Popcorn Large (free, 500 points, 2 left; also a reward item),
 '   discount R-DSC-PTS code LTYPTS ("discount convert points", 100 points per currency unit),
 '   advance booking R-ADV (48 hours earlier booking, 60 minutes earlier seating);
 '   one message M1 "Double points every Tuesday".
-'   A new member gets card numbers from 6001000000000002 on, member ids from 1000002 on, balance
+'   A new member gets card numbers from 6001000000000002 on, member ids from 900000002 on, balance
 '   type 1 with 0 points, and the same recognitions (fresh quantities).
 Option Strict On
 Imports System.Collections.Generic
@@ -77,14 +78,14 @@ Public Class LoyaltyDesk
     Private ReadOnly _holds As New Dictionary(Of String, Hold)
     Private ReadOnly _ratings As New List(Of MovieRating)
     Private ReadOnly _messageAnswers As New List(Of String())
-    Private _nextMemberId As Long = 1000002
+    Private _nextMemberId As Long = 900000002
     Private _nextCardNumber As Long = 6001000000000002
     Private _nextTransaction As Integer = 1
 
     Public Sub New()
         Dim seed As New LoyaltyMember With {
-            .MemberID = "1000001", .CardNumber = "6001000000000001", .ClubID = "1", .ClubName = "Gold Club",
-            .UserName = "testmember", .Password = "Passw0rd!", .Email = "member@example.com",
+            .MemberID = "900000001", .CardNumber = "6001000000000001", .ClubID = "1", .ClubName = "Gold Club",
+            .UserName = "testmember", .Password = "secret", .Email = "member@example.com",
             .Title = "Mx", .FirstName = "Test", .LastName = "Member", .HomePhone = "0123456789", .IsActivated = True}
         GiveStandardRights(seed)
         seed.MessageList.Add(New Message With {.MessageID = "M1", .MessageText = "Double points every Tuesday"})
@@ -313,8 +314,8 @@ Public Class LoyaltyDesk
         m.TicketTypeList.Add(New TicketType With {.RecognitionID = "R-TKT-A001", .CalrevelID = "A001", .Name = "Member Adult", .NameAlt = "Adulte membre",
                              .Description = "Adult ticket at half price", .MessageText = "Members save 50%", .QtyAvailable = 4, .SequenceNumber = 1,
                              .BalanceTypeID = "1", .PriceType = "discount percent", .Price = 50, .PointsCost = 100})
-        m.ConcessionList.Add(New Concession With {.RecognitionID = "R-CON-I001", .CalrevelID = "I001", .Name = "Free Popcorn", .NameAlt = "Popcorn gratuit",
-                             .Description = "A free regular popcorn", .QtyAvailable = 2, .SequenceNumber = 1, .BalanceTypeID = "1",
+        m.ConcessionList.Add(New Concession With {.RecognitionID = "R-CON-0001", .CalrevelID = "0001", .Name = "Free Popcorn Large", .NameAlt = "Popcorn gratuit",
+                             .Description = "A free large popcorn", .QtyAvailable = 2, .SequenceNumber = 1, .BalanceTypeID = "1",
                              .PriceType = "fixed price", .Price = 0, .PointsCost = 500})
         m.DiscountList.Add(New Discount With {.RecognitionID = "R-DSC-PTS", .CalrevelID = "LTYPTS", .Name = "Pay with points", .QtyAvailable = 99,
                            .SequenceNumber = 1, .BalanceTypeID = "1", .PriceType = "discount convert points", .PointsPerCurrencyUnit = 100})
