@@ -6,6 +6,7 @@
 ' ClientSettings may name the server: "URL=http://host:port/..." (else the channel's default).
 Imports System.Collections.Specialized
 Imports Calrevel.Stubs
+Imports Calrevel.Stubs.Loyalty
 
 Namespace Calrevel.Loyalty.Client
 
@@ -46,13 +47,14 @@ Namespace Calrevel.Loyalty.Client
         Public Function Request(cardType As String, requestType As String) As Integer
             ResponseParams.Clear()
             Try
-                Dim text As New Text.StringBuilder("|")
-                Dim hasType As Boolean = False
+                Dim pairs As New List(Of KeyValuePair(Of String, String))
                 For Each k As String In _params.Keys
-                    If String.Equals(k, "RequestType", StringComparison.OrdinalIgnoreCase) Then hasType = True
-                    text.Append(k.Replace("|", "^~^")).Append("|"c).Append(If(CStr(_params(k)), "").Replace("|", "^~^")).Append("|"c)
+                    pairs.Add(New KeyValuePair(Of String, String)(k, CStr(_params(k))))
                 Next
-                Dim param4 As String = If(hasType, "", "|RequestType|" & requestType) & text.ToString()
+                If Not pairs.Any(Function(p) String.Equals(p.Key, "RequestType", StringComparison.OrdinalIgnoreCase)) Then
+                    pairs.Insert(0, New KeyValuePair(Of String, String)("RequestType", requestType))
+                End If
+                Dim param4 As String = LoyaltyXml.EncodePairs(pairs)
                 Dim reply As String = ""
                 Dim rc As Integer = SalesServerChannel.Execute(ServerUrl(), ClientId, "", "LoyaltyRequest",
                                                                {requestType, "", "", param4, If(ClientDataItems, ""), ""}, reply, TimeoutMs)

@@ -29,18 +29,20 @@ Namespace Calrevel.Stubs.Loyalty
 
         ''' <summary>"|RequestType|type|name|value|...|DataItems|xml|"</summary>
         Public Function EncodeRequest(requestType As String, pairs As IEnumerable(Of KeyValuePair(Of String, String)), dataItems As String) As String
-            Dim sb As New StringBuilder("|")
-            AppendPair(sb, "RequestType", requestType)
-            For Each p In pairs
-                AppendPair(sb, p.Key, p.Value)
-            Next
-            If Not String.IsNullOrEmpty(dataItems) Then AppendPair(sb, "DataItems", dataItems)
-            Return sb.ToString()
+            Dim all As New List(Of KeyValuePair(Of String, String)) From {New KeyValuePair(Of String, String)("RequestType", requestType)}
+            all.AddRange(pairs)
+            If Not String.IsNullOrEmpty(dataItems) Then all.Add(New KeyValuePair(Of String, String)("DataItems", dataItems))
+            Return EncodePairs(all)
         End Function
 
-        Private Sub AppendPair(sb As StringBuilder, name As String, value As String)
-            sb.Append(name.Replace("|", PIPE_ESCAPE)).Append("|"c).Append(If(value, "").Replace("|", PIPE_ESCAPE)).Append("|"c)
-        End Sub
+        ''' <summary>"|name|value|...|", a "|" inside a name or value written "^~^".</summary>
+        Public Function EncodePairs(pairs As IEnumerable(Of KeyValuePair(Of String, String))) As String
+            Dim sb As New StringBuilder("|")
+            For Each p In pairs
+                sb.Append(If(p.Key, "").Replace("|", PIPE_ESCAPE)).Append("|"c).Append(If(p.Value, "").Replace("|", PIPE_ESCAPE)).Append("|"c)
+            Next
+            Return sb.ToString()
+        End Function
 
         ''' <summary>Reads a delimited request text into its pairs (names compared without case).</summary>
         Public Function DecodeRequest(text As String) As Dictionary(Of String, String)
