@@ -56,6 +56,29 @@ Namespace Calrevel.Stubs
             Return CInt(CStr(result.Element(XName.Get("returncode", MSG_NS))))
         End Function
 
+        ''' <summary>Asks the Sales Server for its version (the GetVersionEx message of src/WebVSS/Reference.vb).</summary>
+        Public Function GetVersion(url As String, Optional serverName As String = "", Optional timeoutMs As Integer = 100000) As String
+            If String.IsNullOrEmpty(url) Then url = DefaultUrl()
+            Dim soap As XNamespace = "http://schemas.xmlsoap.org/soap/envelope/"
+            Dim env As New XElement(soap + "Envelope", New XElement(soap + "Body",
+                                    New XElement(XName.Get("GetVersionEx", WS_NS), New XElement(XName.Get("ServerName", WS_NS), If(serverName, "")))))
+            Dim body As Byte() = Encoding.UTF8.GetBytes(env.ToString(SaveOptions.DisableFormatting))
+            Dim http As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
+            http.Method = "POST"
+            http.ContentType = "text/xml; charset=utf-8"
+            http.Headers.Add("SOAPAction", """" & WS_NS & "/GetVersionEx""")
+            http.Timeout = timeoutMs
+            Using s As Stream = http.GetRequestStream()
+                s.Write(body, 0, body.Length)
+            End Using
+            Dim reply As XDocument
+            Using resp As WebResponse = http.GetResponse(), rs As Stream = resp.GetResponseStream()
+                reply = XDocument.Load(rs)
+            End Using
+            Dim result As XElement = reply.Descendants(XName.Get("GetVersionExResult", WS_NS)).FirstOrDefault()
+            Return If(result Is Nothing, "", result.Value)
+        End Function
+
     End Module
 
 End Namespace
