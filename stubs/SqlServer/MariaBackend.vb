@@ -95,6 +95,8 @@ Namespace Calrevel.Stubs.SqlServer
             _conn.Open()
             ' SQL Server's default isolation level.
             Exec("SET SESSION TRANSACTION ISOLATION LEVEL READ COMMITTED")
+            ' A lock wait ends (error 1222) before SqlClient's default command timeout of 30 s.
+            Exec("SET SESSION innodb_lock_wait_timeout = 25")
         End Sub
 
         Public ReadOnly Property Database As String
@@ -115,6 +117,19 @@ Namespace Calrevel.Stubs.SqlServer
             Catch
             End Try
             _conn.Dispose()
+        End Sub
+
+        Private _current As MySqlCommand
+
+        ''' <summary>Cancels the query that runs now, if any (KILL QUERY on a connection of its own).</summary>
+        Public Sub CancelCurrent()
+            Dim c = _current
+            If c Is Nothing Then Return
+            Try
+                c.Cancel()
+            Catch ex As Exception
+                _log("cancel failed: " & ex.Message)
+            End Try
         End Sub
 
         Private Sub Exec(sql As String)
@@ -186,6 +201,7 @@ Namespace Calrevel.Stubs.SqlServer
             Dim number = ex.Number
             Select Case number
                 Case 1213 : number = 1205          ' deadlock: SQL Server's number, which the callers test for
+                Case 1205 : number = 1222          ' lock wait timeout: SQL Server's "lock request time out period exceeded"
                 Case 1644 : number = 50000         ' SIGNAL from a procedure, like RAISERROR
                 Case 0 : number = 50000
             End Select
@@ -225,6 +241,15 @@ Namespace Calrevel.Stubs.SqlServer
         End Function
 
         Private Sub ReadAll(cmd As MySqlCommand, outcome As ExecOutcome)
+            _current = cmd
+            Try
+                ReadAllOf(cmd, outcome)
+            Finally
+                _current = Nothing
+            End Try
+        End Sub
+
+        Private Sub ReadAllOf(cmd As MySqlCommand, outcome As ExecOutcome)
             Using r = cmd.ExecuteReader()
                 Do
                     If r.FieldCount > 0 Then outcome.ResultSets.Add(ReadResultSet(r))

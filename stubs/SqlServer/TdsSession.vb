@@ -67,13 +67,21 @@ Namespace Calrevel.Stubs.SqlServer
         Public Sub Run()
             Try
                 Do
-                    Dim msg = ReadMessage(_stream)
+                    Dim msg As TdsMessage
+                    If _backend Is Nothing Then
+                        msg = ReadMessage(_stream)   ' pre-login and login, before the reader thread starts
+                    Else
+                        msg = NextMessage()
+                    End If
                     If msg Is Nothing Then Exit Do
                     Select Case msg.PacketType
                         Case PKT_PRELOGIN
                             HandlePreLogin(msg.Payload)
                         Case PKT_LOGIN7
                             If Not HandleLogin(msg.Payload) Then Exit Do
+                            Dim reader As New Threading.Thread(AddressOf ReaderLoop)
+                            reader.IsBackground = True
+                            reader.Start()
                         Case PKT_SQLBATCH, PKT_RPC, PKT_TRANSMGR
                             If _backend Is Nothing Then
                                 Dim w As New TdsWriter()
@@ -83,11 +91,7 @@ Namespace Calrevel.Stubs.SqlServer
                                 Exit Do
                             End If
                             If (msg.FirstStatus And (STATUS_RESETCONNECTION Or STATUS_RESETCONNECTIONSKIPTRAN)) <> 0 Then ResetConnection(msg.FirstStatus)
-                            Select Case msg.PacketType
-                                Case PKT_SQLBATCH : HandleBatch(msg.Payload)
-                                Case PKT_RPC : HandleRpc(msg.Payload)
-                                Case PKT_TRANSMGR : HandleTransaction(msg.Payload)
-                            End Select
+                            RunWatched(msg)
                         Case PKT_ATTENTION
                             Dim w As New TdsWriter()
                             WriteDone(w, TOK_DONE, DONE_ATTN, 0, 0)
@@ -111,7 +115,73 @@ Namespace Calrevel.Stubs.SqlServer
         End Sub
 
         Private Sub Send(w As TdsWriter)
+            If _deferReply Then
+                _reply = w
+                Return
+            End If
             WriteMessage(_stream, PKT_REPLY, w.ToArray(), _packetSize, _spid)
+        End Sub
+
+        ' ------------------------------------------------------------------ attention during a request
+
+        Private _deferReply As Boolean
+        Private _reply As TdsWriter
+        Private _attention As Boolean
+        Private _executing As Boolean
+        Private ReadOnly _inbox As New Concurrent.BlockingCollection(Of TdsMessage)()
+
+        ''' <summary>Reads the client's messages on a thread of its own, so that an attention (the client's
+        ''' cancel) that comes while a request runs can cancel the MariaDB query.</summary>
+        Private Sub ReaderLoop()
+            Try
+                Do
+                    Dim msg = ReadMessage(_stream)
+                    If msg Is Nothing Then Exit Do
+                    If msg.PacketType = PKT_ATTENTION AndAlso Threading.Volatile.Read(_executing) Then
+                        Trace("attention: cancelling the running query")
+                        _attention = True
+                        _backend.CancelCurrent()
+                        Continue Do
+                    End If
+                    _inbox.Add(msg)
+                Loop
+            Catch ex As Exception
+                Trace("connection read ended: " & ex.Message)
+            Finally
+                _inbox.CompleteAdding()
+            End Try
+        End Sub
+
+        Private Function NextMessage() As TdsMessage
+            Dim msg As TdsMessage = Nothing
+            If _inbox.TryTake(msg, Threading.Timeout.Infinite) Then Return msg
+            Return Nothing
+        End Function
+
+        ''' <summary>Runs a request; when an attention came meanwhile, the answer is DONE(ATTN) alone.</summary>
+        Private Sub RunWatched(msg As TdsMessage)
+            _attention = False
+            _reply = Nothing
+            _deferReply = True
+            Threading.Volatile.Write(_executing, True)
+            Try
+                Select Case msg.PacketType
+                    Case PKT_SQLBATCH : HandleBatch(msg.Payload)
+                    Case PKT_RPC : HandleRpc(msg.Payload)
+                    Case PKT_TRANSMGR : HandleTransaction(msg.Payload)
+                End Select
+            Finally
+                Threading.Volatile.Write(_executing, False)
+                _deferReply = False
+            End Try
+            If _attention Then
+                Dim w As New TdsWriter()
+                WriteDone(w, TOK_DONE, DONE_ATTN, 0, 0)
+                Send(w)
+            ElseIf _reply IsNot Nothing Then
+                Send(_reply)
+            End If
+            _reply = Nothing
         End Sub
 
         ' ------------------------------------------------------------------ pre-login and login
