@@ -37,6 +37,22 @@ Namespace Calrevel.Stubs.SqlServer
             End SyncLock
         End Sub
 
+        Private Sub AcceptLoop(listener As TcpListener, settings As Settings)
+            Do
+                Dim client As TcpClient
+                Try
+                    client = listener.AcceptTcpClient()
+                Catch ex As SocketException
+                    Log("accept failed: " & ex.Message)
+                    Continue Do
+                End Try
+                Dim session As New TdsSession(client, settings)
+                Dim t As New Thread(AddressOf session.Run)
+                t.IsBackground = True
+                t.Start()
+            Loop
+        End Sub
+
         Public Function Main(args As String()) As Integer
             Dim settings As Settings = Calrevel.Stubs.SqlServer.Settings.FromEnvironment()
             If args.Length > 0 AndAlso args(0) = "--rewrite" Then
@@ -63,19 +79,17 @@ Namespace Calrevel.Stubs.SqlServer
             End Try
             Dim safe = System.Text.RegularExpressions.Regex.Replace(settings.MariaDb, "(?i)(password|pwd)=[^;]*", "$1=***")
             Log("SQL Server stand-in listening on 127.0.0.1:" & settings.Port & ", MariaDB: " & safe)
-            Do
-                Dim client As TcpClient
-                Try
-                    client = listener.AcceptTcpClient()
-                Catch ex As SocketException
-                    Log("accept failed: " & ex.Message)
-                    Continue Do
-                End Try
-                Dim session As New TdsSession(client, settings)
-                Dim t As New Thread(AddressOf session.Run)
-                t.IsBackground = True
-                t.Start()
-            Loop
+            ' Also [::1], for clients that resolve "localhost" to it first (skipped where there is no IPv6).
+            Try
+                Dim listener6 As New TcpListener(IPAddress.IPv6Loopback, settings.Port)
+                listener6.Start()
+                Dim t6 As New Thread(Sub() AcceptLoop(listener6, settings))
+                t6.IsBackground = True
+                t6.Start()
+            Catch ex As Exception
+            End Try
+            AcceptLoop(listener, settings)
+            Return 0
         End Function
     End Module
 
