@@ -93,10 +93,30 @@ Namespace Calrevel.Stubs.SqlServer
             csb.CharacterSet = "utf8mb4"
             _conn = New MySqlConnection(csb.ConnectionString)
             _conn.Open()
+            ApplySessionSettings()
+        End Sub
+
+        Private Sub ApplySessionSettings()
             ' SQL Server's default isolation level.
             Exec("SET SESSION TRANSACTION ISOLATION LEVEL READ COMMITTED")
             ' A lock wait ends (error 1222) before SqlClient's default command timeout of 30 s.
             Exec("SET SESSION innodb_lock_wait_timeout = 25")
+        End Sub
+
+        ''' <summary>sp_reset_connection: a pooled connection goes to a new user. MariaDB's reset rolls back an
+        ''' open transaction and drops temporary tables and user variables, as SQL Server's does.</summary>
+        Public Sub ResetSession()
+            Try
+                _conn.ResetConnectionAsync().GetAwaiter().GetResult()
+            Catch ex As Exception
+                _log("reset: " & ex.Message)
+                Try
+                    Exec("ROLLBACK")
+                Catch
+                End Try
+            End Try
+            _inTransaction = False
+            ApplySessionSettings()
         End Sub
 
         Public ReadOnly Property Database As String

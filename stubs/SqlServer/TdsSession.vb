@@ -257,10 +257,10 @@ Namespace Calrevel.Stubs.SqlServer
         End Function
 
         Private Sub ResetConnection(status As Byte)
-            ' sp_reset_connection: a pooled connection is handed to a new user. A transaction left open is rolled back.
-            If (status And STATUS_RESETCONNECTION) <> 0 AndAlso _backend.InTransaction Then
+            ' sp_reset_connection: a pooled connection is handed to a new user (the skip-transaction form keeps the transaction).
+            If (status And STATUS_RESETCONNECTION) <> 0 Then
                 Try
-                    _backend.RollbackTransaction()
+                    _backend.ResetSession()
                 Catch ex As Exception
                     Log("reset: " & ex.Message)
                 End Try
