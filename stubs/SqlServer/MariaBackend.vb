@@ -434,6 +434,13 @@ Namespace Calrevel.Stubs.SqlServer
                 Catch ex2 As MySqlException
                     Throw ToStandIn(ex2, procName)
                 End Try
+            Catch ex As SqlStandInException When ex.Number = 8145
+                ProcCache.Clear()
+                Try
+                    Return ExecuteProcedureOnce(procName, params)
+                Catch ex2 As MySqlException
+                    Throw ToStandIn(ex2, procName)
+                End Try
             Catch ex As MySqlException
                 Throw ToStandIn(ex, procName)
             End Try
