@@ -1,0 +1,25 @@
+Imports Calrevel.Connect.WebClient
+
+''' <summary>
+''' Job 1 and the ticket collection: a user's working order is saved and comes back.
+''' </summary>
+Public Class OrderTests
+
+    <Fact>
+    Public Sub SavedOrderComesBackForItsUser()
+        Dim outcome As String = ""
+        Dim userId As String
+        Using order = NewOrder()
+            userId = order.UserId
+            Dim session = order.Sessions.Add(SessionId)
+            Assert.NotNull(session)
+            Assert.True(session.Tickets.Add(AdultTicket, 2, AdultPriceCents))
+            Assert.True(order.PersistOrder(outcome), outcome)
+        End Using
+        Using reloaded = ReloadOrder(userId)
+            Assert.Equal(CinemaId, reloaded.CinemaID)
+            Assert.Equal(2, reloaded.AllTickets.Count(Function(t) t.TicketType = AdultTicket))
+        End Using
+    End Sub
+
+End Class
