@@ -33,8 +33,10 @@ Namespace visVSSDataContract
     Public Class Ticket
         Public Property TicketTypeCode As String
         Public Property Quantity As String
-        Public Property PromotionTicketTypeId As String
-        Public Property DealSequence As String
+        ''' <summary>The promotion's ticket type id (Nothing when none).</summary>
+        Public Property PromotionTicketTypeId As Integer?
+        ''' <summary>The promotion instance group number (Nothing when none).</summary>
+        Public Property DealSequence As Integer?
         Public Property Price As String
         Public Property RecognitionId As String
         Public Property RecognitionSequence As String
