@@ -308,15 +308,15 @@ Partial Public Class Order
             ' Runs on every exit, including the early returns, so COM references are released even
             ' when printing is abandoned.
             If Not oMadPrint Is Nothing Then
-                Marshal.ReleaseComObject(oMadPrint)
+                If Marshal.IsComObject(oMadPrint) Then Marshal.ReleaseComObject(oMadPrint)
                 oMadPrint = Nothing
             End If
             If Not oPrintStreams Is Nothing Then
-                Marshal.ReleaseComObject(oPrintStreams)
+                If Marshal.IsComObject(oPrintStreams) Then Marshal.ReleaseComObject(oPrintStreams)
                 oPrintStreams = Nothing
             End If
             If Not oForPrintErrors Is Nothing Then
-                Marshal.ReleaseComObject(oForPrintErrors)
+                If Marshal.IsComObject(oForPrintErrors) Then Marshal.ReleaseComObject(oForPrintErrors)
                 oForPrintErrors = Nothing
             End If
 

@@ -242,7 +242,7 @@ Partial Public Class Order : Implements IDisposable
                     ' released even when Request fails. If CreateObject threw, objVP is still
                     ' Nothing and nothing is released.
                     If Not objVP Is Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objVP)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(objVP) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objVP)
                         objVP = Nothing
                     End If
                 End Try

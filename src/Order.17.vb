@@ -257,7 +257,7 @@ Partial Public Class Order
                                         Continue For
                                     Finally
                                         If hPayObject IsNot Nothing Then
-                                            Runtime.InteropServices.Marshal.ReleaseComObject(hPayObject)
+                                            If Runtime.InteropServices.Marshal.IsComObject(hPayObject) Then Runtime.InteropServices.Marshal.ReleaseComObject(hPayObject)
                                             hPayObject = Nothing
                                         End If
                                     End Try

@@ -664,7 +664,7 @@ Imports Calrevel.VSS
         If Not moVSS Is Nothing Then
             ' Only the COM object holds an unmanaged reference that must be released here. Call
             ' this when finished with the proxy.
-            Marshal.ReleaseComObject(moVSS)
+            If Marshal.IsComObject(moVSS) Then Marshal.ReleaseComObject(moVSS)
             moVSS = Nothing
         End If
     End Sub

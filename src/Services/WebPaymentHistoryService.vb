@@ -54,7 +54,7 @@ Public Class WebPaymentHistoryService
                     ' The COM object is released on every path, including the early Returns, so it
                     ' is not held until garbage collection.
                     If Not IsNothing(vppInterface) Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(vppInterface)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(vppInterface) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(vppInterface)
                         vppInterface = Nothing
                     End If
                 End Try
