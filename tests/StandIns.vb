@@ -9,7 +9,8 @@ Imports Calrevel.ServiceLocation
 Public Module StandIns
 
     Public Const AppId As String = "CalrevelWebClient"
-    Public Const ConnectionString As String = "Data Source=127.0.0.1,14330;Initial Catalog=calrevel;User ID=calrevel;Password=calrevel"
+    Public ReadOnly ConnectionString As String = If(Environment.GetEnvironmentVariable("CALREVEL_TEST_CONNECTION"),
+                                                     "Data Source=127.0.0.1,14330;Initial Catalog=calrevel;User ID=calrevel;Password=calrevel")
     Public Const CinemaId As String = "0001"
     Public Const ClientId As String = "WEBCLIENT01"
     Public Const SessionId As Integer = 101
