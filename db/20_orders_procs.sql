@@ -122,7 +122,7 @@ CREATE PROCEDURE spSaveOrder(
     IN Order_strPickupComments            VARCHAR(1000),
     IN Order_intBookingFeeOverride        INT,
     IN Order_strBookingType               VARCHAR(1),
-    IN Order_strPickupName                VARCHAR(100),
+    IN Order_strPickupName                VARCHAR(255),
     IN Order_intTicketFeeValueInCents     INT)
 BEGIN
     INSERT IGNORE INTO tblOrder (Order_strUserId, Order_dtmInitiated) VALUES (UserId, NOW());
@@ -309,7 +309,7 @@ CREATE PROCEDURE spSaveOrderInvDetail(
     IN Item_strItemDescriptionAlt              VARCHAR(255),
     IN STax_strCode                            VARCHAR(10),
     IN OrderI_intSessionId                     INT,
-    IN OrderI_strDeliveryCode                  VARCHAR(20),
+    IN OrderI_strDeliveryCode                  VARCHAR(40),
     IN OrderI_strBackOrdered                   VARCHAR(1),
     IN OrderI_strShippingCode                  VARCHAR(20),
     IN OrderI_strVoucherBarcode                VARCHAR(100),
@@ -404,7 +404,7 @@ DROP PROCEDURE IF EXISTS spSaveOrderDeliveryDetail$$
 CREATE PROCEDURE spSaveOrderDeliveryDetail(
     IN UserId                        VARCHAR(64),
     IN OrderD_intDeliveryId          INT,
-    IN OrderD_strDeliveryCode        VARCHAR(20),
+    IN OrderD_strDeliveryCode        VARCHAR(40),
     IN OrderD_strDeliveryMethod      VARCHAR(20),
     IN OrderD_strDeliveryComments    VARCHAR(1000),
     IN OrderD_strGiftMessage         VARCHAR(1000),
