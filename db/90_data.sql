@@ -6,7 +6,7 @@
 --   Cinema          '0001'  "Calrevel Central"   operator 'OP1'   Sales Server on this machine:
 --                   Cinema_strServerName '127.0.0.1', Cinema_strUseVSSWebService 'Y',
 --                   Cinema_strVSSWebServiceURL 'http://127.0.0.1:8650/WSCalrevelSalesSrvr.asmx',
---                   offline mode 'ON' (tblCinemaOffline: always online), loyalty off.
+--                   offline mode 'ON' (tblCinemaOffline: always online), loyalty on (Cinema_strAllowLoyalty 'Y').
 --   Screens         1 "Cinema 1" 50 seats (rows A-E x seats 1-10)
 --                   2 "Cinema 2" 40 seats (rows A-D x seats 1-10)
 --   Films (Movie_strID = Movie_HOFilmCode)
@@ -22,7 +22,7 @@
 --   Ticket types (price group 'STD', cents)
 --                   'A001' Adult    1500
 --                   'C001' Child    1000   (child ticket)
---                   'S001' Senior   1200
+--                   'S001' Senior   1200   (card promotion: cards 411100-411199 only)
 --                   'P001' Movie + Popcorn package 2100 = A001 1500 + item '0001' 600
 --                   'V001' Voucher redemption 0   (redemption ticket, not in the paid list)
 --   Concession items (cents)
@@ -30,6 +30,8 @@
 --                   '0002' Soft Drink    450
 --                   '0003' Choc Top      500
 --   Delivery methods 'COLL' Collect at cinema 0, 'POST' Post 500
+--   Discounts       'TUES' A001 3.00 off; 'LTYPTS' (loyalty only, paid with points): A001 5.00 off,
+--                   item '0001' half price
 --   Web member      Members_strMSCSSID '5A0C6D1E8F2B4A7C9D3E1F5A7B9C0D21',
 --                   member@example.com / password 'secret', loyalty member no '900000001'
 --   Workstation     Client_strID 'WEBCLIENT01', Workstation_strCode 'WWW01', sales channel and
@@ -61,7 +63,7 @@ VALUES ('0001', 'Calrevel Central', 'Calrevel Centre', 'Central', 'Centre',
     'OP1', 'A', 1, 'N', 0,
     '127.0.0.1', 'CalrevelSales', 'Y', 'http://127.0.0.1:8650/WSCalrevelSalesSrvr.asmx',
     'N', '', 30000,
-    'N', 'Y', 'Y',
+    'Y', 'Y', 'Y',
     'Y', 'N', 'N', 'N');
 
 -- Offline mode of the cinema (table of 10_orders_tables.sql): mode ON = always online.
@@ -171,11 +173,16 @@ INSERT INTO tblTicketTypeLimit (Cinema_strID, TType_strCode, TTLimit_intMinQty, 
 VALUES ('0001', 'C001', 0, 6, '');
 
 DELETE FROM tblTicketTypeCardRange;
+-- Senior tickets are a card promotion: only cards whose first six digits lie in 411100-411199.
+INSERT INTO tblTicketTypeCardRange (Cinema_strID, TType_strCode, CardRange_strFrom, CardRange_strTo)
+VALUES ('0001', 'S001', '411100', '411199');
 DELETE FROM tblTicketDiscount;
 INSERT INTO tblTicketDiscount (Cinema_strID, DiscTicket_strRptCode, TType_strCode, DiscTicket_strDescription, DiscTicket_strDescription_2,
     DiscTicket_strLoyaltyOnly, DiscPrice_strPriceOffVariable, DiscPrice_curPriceOff, DiscPrice_strPercVariable,
     DiscPrice_curPercDiscount, DiscPrice_curFixedPrice, Price_strGroup_Code)
-VALUES ('0001', 'TUES', 'A001', 'Tuesday saver', 'Tuesday saver', 'N', 'N', 3.00, 'N', NULL, NULL, NULL);
+VALUES ('0001', 'TUES', 'A001', 'Tuesday saver', 'Tuesday saver', 'N', 'N', 3.00, 'N', NULL, NULL, NULL),
+    -- paid with loyalty points (the loyalty desk's discount R-DSC-PTS, code LTYPTS, 100 points a unit)
+    ('0001', 'LTYPTS', 'A001', 'Points discount', 'Points discount', 'Y', 'N', 5.00, 'N', NULL, NULL, NULL);
 
 -- ---------------------------------------------------------------------------------------------
 DELETE FROM tblConcessonItems;
@@ -189,6 +196,10 @@ INSERT INTO tblConcessonItems (Cinema_strID, Item_strID, Item_strDescription, It
 
 DELETE FROM tblConcessionItemAlternates;
 DELETE FROM tblConcessionDiscount;
+INSERT INTO tblConcessionDiscount (Cinema_strID, DiscountT_strCode, Item_strID, DiscountT_strDescription, DiscountT_strLoyaltyOnly,
+    DiscountR_strRptCode, DiscountR_strPriceOffVariable, DiscountR_curPriceOff, DiscountR_strPercVariable, DiscountR_curDiscPercent,
+    DiscountR_curFixedPrice)
+VALUES ('0001', 'LTYPTS', '0001', 'Points discount', 'Y', 'LTYPTS', 'N', NULL, 'N', 50.00, NULL);
 
 DELETE FROM tblDeliveryMethod;
 INSERT INTO tblDeliveryMethod (Cinema_strID, DelMethod_strCode, DelMethod_strDescription, DelMethod_strDescriptionAlt,
