@@ -191,6 +191,18 @@ Public Class LoggingTests
     End Sub
 
     <Fact>
+    Public Sub WebPaymentRequestIsLoggedThroughTheSalesServerOrTheLocalPaymentModule()
+        Dim outcome As String = ""
+        Using order = NewOrder()
+            Assert.True(order.Sessions.Add(SessionId).Tickets.Add(AdultTicket, 1, AdultPriceCents))
+            Assert.Equal(0, order.OrderTickets(SessionId, outcome))
+            Assert.True(order.LogWebPaymentRequest("900100", "BANK1", "AUTH1", "00", "Gateway", AdultPriceCents, ClientId, "4111111111111111", True, "VISA", New Hashtable()))
+            Assert.True(order.LogWebPaymentRequest("900100", "BANK1", "AUTH1", "00", "Gateway", AdultPriceCents, ClientId, "4111111111111111", False, "VISA", New Hashtable()))
+            order.Cancel(outcome)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DiagnosticLoggerTracesTimeAndValuesThroughTheRegisteredLogger()
         Dim tag = Guid.NewGuid().ToString("N")
         Using NewOrder()    ' (registers the web site's services first)
