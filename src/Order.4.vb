@@ -240,6 +240,9 @@ Partial Public Class Order : Implements IDisposable
                             mnVSSReturnCode = moSalesSrvrProxy.TransNew(msTransIdTemp, False, 0, 0, mnOfflineTransNo, Outcome)
                         End If
 
+                        ' Sessions made before this transaction send its id from now on.
+                        If mnVSSReturnCode = 0 AndAlso moSessions IsNot Nothing Then moSessions.TransIdTemp = msTransIdTemp
+
                         ' Nonzero sales server codes are returned to the caller unchanged, unless
                         ' the proxy falls back to offline processing and an offline transaction
                         ' number is set.

@@ -122,6 +122,16 @@ Public Class PurchaseTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SessionAddedBeforeTheCinemaTransactionOrdersInIt()
+        Dim counts(,) As String = Nothing, outcome As String = ""
+        Using order = NewOrder()
+            Assert.True(order.Sessions.Add(101).Tickets.Add(AdultTicket, 1, AdultPriceCents))
+            Assert.True(order.GetSessionSeatAvailability(101, counts, outcome) > 0, outcome)
+            Assert.Equal(0, order.OrderTickets(101, outcome))
+        End Using
+    End Sub
+
     ' ---------------------------------------------------------------- job 7
 
     <Fact>
