@@ -1083,6 +1083,8 @@ BEGIN
              WHERE rh.RefundH_strCinemaId = h.OrderH_strCinemaId AND rh.RefundH_intCalrevelBookingNumber = h.OrderH_intCalrevelBookingNumber
                AND h.OrderH_intCalrevelBookingNumber <> 0 AND r.Item_strItemId = i.Item_strItemId) AS QuantityRefunded,
            i.OrderIH_intSequence, i.OrderIH_intPackageGroupNo, i.OrderIH_strStatus,
+           i.OrderIH_intItemSequence, i.OrderIH_strShippingCode,
+           CAST(NULL AS CHAR(1)) AS DM_strElectronic, CAST(NULL AS CHAR(1)) AS DM_strPickup,
            CAST(NULL AS CHAR(2)) AS CollectedStatus,
            IF(i.OrderIH_strStatus = 'BD', 'BD', '') AS RefundedStatus
     FROM tmpOrderH x

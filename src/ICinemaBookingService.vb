@@ -23,10 +23,11 @@ Public Class CinemaBookingService
         Dim bookingXml As String = ""
         Dim tickets As Ticket() = Nothing
         Dim concessions As Concession() = Nothing
-        If Order.GetBookingRefundStatus(CInt(request.BookingNumber), request.CinemaId, request.ClientId, request.AppId, outcome,
-                                        bookingXml, tickets, concessions, _connectionString, request.CheckVoucherStatus) <> 0 Then
-            Return False
-        End If
+        Dim status As Integer = Order.GetBookingRefundStatus(CInt(request.BookingNumber), request.CinemaId, request.ClientId, request.AppId, outcome,
+                                                             bookingXml, tickets, concessions, _connectionString, request.CheckVoucherStatus)
+        ' 77: the cinema has the booking as refunded or cancelled, nothing of it is left.
+        If status = 77 Then Return True
+        If status <> 0 Then Return False
         Return (tickets Is Nothing OrElse tickets.All(Function(t) t.IsRefunded)) AndAlso
                (concessions Is Nothing OrElse concessions.All(Function(c) c.IsRefunded))
     End Function
