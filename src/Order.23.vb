@@ -670,6 +670,9 @@ Partial Public Class Order
                     ' The first returned value becomes the order's group booking ID, so a
                     ' later reload on this order uses it instead of BookingNumber.
                     msGroupBookingId = cRetValues.Item(1)
+                    ' The group booking's sessions and tickets come from its frame in the history.
+                    lRegRet = LoadGroupBookingFrame(BookingNumber, TicketsToTake, Outcome)
+                    If lRegRet <> 0 Then Return CInt(lRegRet)
                 Case Else
                     ErrorMgr(0, "VSS.ReloadGroupBooking Returned: " & lRegRet.ToString() & " check VSS Log for more detail", "Order.LoadFromGroupBooking")
                     Return CInt(lRegRet)

@@ -335,6 +335,7 @@ Public Class BookingTests
         End Using
         Using member = NewOrder()
             Assert.Equal(0, member.LoadFromGroupBooking(CStr(groupNumber), 1, outcome))
+            Assert.Single(member.AllTickets)
             Dim total, reserved, inProgress, available As Integer
             Assert.Equal(0, member.GetGroupBookingSeatStatus(member.GroupBookingId, total, reserved, inProgress, available, outcome))
             Assert.Equal({3, 0, 1, 2}, {total, reserved, inProgress, available})
