@@ -34,22 +34,7 @@ Namespace Calrevel.Stubs
                 req.Add(New XElement(XName.Get("param" & (i + 1), MSG_NS), If(p, "")))
             Next
             req.Add(New XElement(XName.Get("returnbinary", MSG_NS), "N"))
-            Dim soap As XNamespace = "http://schemas.xmlsoap.org/soap/envelope/"
-            Dim env As New XElement(soap + "Envelope", New XElement(soap + "Body", New XElement(XName.Get("ExecuteXML", WS_NS), req)))
-            Dim body As Byte() = Encoding.UTF8.GetBytes(env.ToString(SaveOptions.DisableFormatting))
-
-            Dim http As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
-            http.Method = "POST"
-            http.ContentType = "text/xml; charset=utf-8"
-            http.Headers.Add("SOAPAction", """" & WS_NS & "/ExecuteXML""")
-            http.Timeout = timeoutMs
-            Using s As Stream = http.GetRequestStream()
-                s.Write(body, 0, body.Length)
-            End Using
-            Dim reply As XDocument
-            Using resp As WebResponse = http.GetResponse(), rs As Stream = resp.GetResponseStream()
-                reply = XDocument.Load(rs)
-            End Using
+            Dim reply As XDocument = Post(url, "ExecuteXML", req, timeoutMs)
             Dim result As XElement = reply.Descendants(XName.Get("VSSResponse", MSG_NS)).First()
             returnData = CStr(result.Element(XName.Get("returndata", MSG_NS)))
             If returnData Is Nothing Then returnData = ""
@@ -59,24 +44,27 @@ Namespace Calrevel.Stubs
         ''' <summary>Asks the Sales Server for its version (the GetVersionEx message of src/WebVSS/Reference.vb).</summary>
         Public Function GetVersion(url As String, Optional serverName As String = "", Optional timeoutMs As Integer = 100000) As String
             If String.IsNullOrEmpty(url) Then url = DefaultUrl()
+            Dim reply As XDocument = Post(url, "GetVersionEx", New XElement(XName.Get("ServerName", WS_NS), If(serverName, "")), timeoutMs)
+            Dim result As XElement = reply.Descendants(XName.Get("GetVersionExResult", WS_NS)).FirstOrDefault()
+            Return If(result Is Nothing, "", result.Value)
+        End Function
+
+        ''' <summary>Posts one SOAP message whose body element is the action, holding content.</summary>
+        Private Function Post(url As String, action As String, content As XElement, timeoutMs As Integer) As XDocument
             Dim soap As XNamespace = "http://schemas.xmlsoap.org/soap/envelope/"
-            Dim env As New XElement(soap + "Envelope", New XElement(soap + "Body",
-                                    New XElement(XName.Get("GetVersionEx", WS_NS), New XElement(XName.Get("ServerName", WS_NS), If(serverName, "")))))
+            Dim env As New XElement(soap + "Envelope", New XElement(soap + "Body", New XElement(XName.Get(action, WS_NS), content)))
             Dim body As Byte() = Encoding.UTF8.GetBytes(env.ToString(SaveOptions.DisableFormatting))
             Dim http As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
             http.Method = "POST"
             http.ContentType = "text/xml; charset=utf-8"
-            http.Headers.Add("SOAPAction", """" & WS_NS & "/GetVersionEx""")
+            http.Headers.Add("SOAPAction", """" & WS_NS & "/" & action & """")
             http.Timeout = timeoutMs
             Using s As Stream = http.GetRequestStream()
                 s.Write(body, 0, body.Length)
             End Using
-            Dim reply As XDocument
             Using resp As WebResponse = http.GetResponse(), rs As Stream = resp.GetResponseStream()
-                reply = XDocument.Load(rs)
+                Return XDocument.Load(rs)
             End Using
-            Dim result As XElement = reply.Descendants(XName.Get("GetVersionExResult", WS_NS)).FirstOrDefault()
-            Return If(result Is Nothing, "", result.Value)
         End Function
 
     End Module

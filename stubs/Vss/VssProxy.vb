@@ -64,16 +64,9 @@ Namespace visVSSProxy
         End Sub
     End Class
 
+    ''' <summary>The same seat data as GetLayoutData's reply.</summary>
     Public Class GetSessionSeatDataResponse
-        Inherits ExtendedVSSResponse
-        Public Property SeatData As String = ""
-        Public Property AreaSummary As String = ""
-        Public Property SeatDataLen As Integer
-        Protected Overrides Sub LoadFields(reply As XElement)
-            SeatData = TypedReply.Text(reply, "SeatData")
-            AreaSummary = TypedReply.Text(reply, "AreaSummary")
-            SeatDataLen = SeatData.Length
-        End Sub
+        Inherits GetLayoutDataResponse
     End Class
 
     Public Class GetTransactionRefundStatusResponse
