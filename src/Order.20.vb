@@ -105,7 +105,7 @@ Partial Public Class Order
 
                     'now do concessions
                     ReDim l_Data(1, 2)
-                    l_Data(0, 0) = "@Cinema_strID" : l_Data(1, 0) = Session.CinemaId
+                    l_Data(0, 0) = "@Cinema_strID" : l_Data(1, 0) = CinemaID
                     l_Data(0, 1) = "@DiscountT_strCode" : l_Data(1, 1) = LtyRptCode
                     l_Data(0, 2) = "@DiscountT_strLoyaltyOnly" : l_Data(1, 2) = "Y"
                     TicketDiscountData = moData.GetDataSet("spGetConcessionDiscounts", l_Data, Outcome)

@@ -657,7 +657,7 @@ Partial Public Class Order
 
         ' The refund value is written after the status, and it is not written if the status write
         ' fails.
-        ReturnCode = WriteOrderHistoryRefundValue(CinemaID, 0, iCalrevelTransNum, RefundableValueInCents, AppId, ConnectionString, Outcome)
+        ReturnCode = WriteOrderHistoryRefundValue(CinemaID, 0, iCalrevelTransNum, totalBookingRefundValue, AppId, ConnectionString, Outcome)
         If ReturnCode <> 0 Then
             Outcome = "Error Updating Local Booking Record Refund Value"
             Return False

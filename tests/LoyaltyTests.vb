@@ -172,6 +172,20 @@ Public Class LoyaltyTests
     End Sub
 
     <Fact>
+    Public Sub PointsDiscountListsTheItemsOfAnOrderWithNoSession()
+        Dim loyaltyReturn As Integer
+        Using order = NewOrder()
+            Assert.True(order.Concessions.Add("0001", 1))
+            Assert.True(order.Concessions.Add("0003", 2))
+            Dim tickets As ArrayList = Nothing, concessions As ArrayList = Nothing
+            Assert.Equal(0, order.ValidateLoyaltyMember(MemberCard, loyaltyReturn, ViaSalesServer, "", ""))
+            Assert.True(order.ItemsAvailableForLtyPointsDiscountPayment(tickets, concessions))
+            Assert.Empty(tickets)
+            Assert.Equal("0001", DirectCast(Assert.Single(concessions), Concession).Item_strItemId)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MemberRatesAMovie()
         Dim loyaltyReturn As Integer, outcome As String = ""
         Using order = NewOrder()

@@ -63,23 +63,24 @@ Public Class PurchaseTests
     ' ---------------------------------------------------------------- job 5
 
     <Fact>
-    Public Sub RemovedTicketsAndCancelledSessionsLeaveNothingToPay()
+    Public Sub RemovedTicketsAndCancelledSessionsLeaveOnlyTheRestToPay()
         Dim outcome As String = ""
         Dim userId As String
-        Using order = OrderWithTickets(102, 1)
+        Using order = OrderWithTickets(102, 2)
             userId = order.UserId
             Assert.True(order.Sessions.Add(103).Tickets.Add(AdultTicket, 1, AdultPriceCents))
             Assert.Equal(0, order.OrderTickets(103, outcome))
-            Assert.Equal(2 * AdultPriceCents, OrderValue(order))
+            Assert.Equal(3 * AdultPriceCents, OrderValue(order))
 
-            Assert.Equal(0, order.RemoveTickets(102, False, outcome))
-            Assert.Empty(order.Sessions.Session(102).Tickets)
-            Assert.Equal(0, order.CancelSession(103, outcome))
+            ' The cinema releases the removed ticket and cancels the session in the same transaction.
+            Assert.Equal(0, order.RemoveTickets({order.Sessions.Session(102).Tickets.Item(0)}, outcome, False))
+            Assert.Single(order.Sessions.Session(102).Tickets)
+            Assert.Equal(0, order.CancelSession(103, False, outcome))
             Assert.Null(order.Sessions.Session(103))
-            Assert.Equal(0, OrderValue(order))
+            Assert.Equal(AdultPriceCents, OrderValue(order))
         End Using
         Using reloaded = ReloadOrder(userId)
-            Assert.Empty(reloaded.AllTickets)
+            Assert.Single(reloaded.AllTickets)
         End Using
     End Sub
 

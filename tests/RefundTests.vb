@@ -43,6 +43,38 @@ Public Class RefundTests
     End Sub
 
     <Fact>
+    Public Sub PartialRefundsAddUpInTheHistoryUntilTheBookingIsCancelled()
+        Dim outcome As String = ""
+        Dim transNumber, bookingNumber As Integer
+        Using order = NewOrder()
+            BookingTests.Book(order, tickets:=3, items:=1, sessionId:=RefundSession)
+            transNumber = order.CalrevelTransNumber
+            bookingNumber = order.CalrevelBookingNumber
+        End Using
+        Dim ticketSequences = BookingTests.FindBooking(bookingNumber, True).Tickets.Select(Function(t) CStr(t.TicketSequenceNumber)).ToArray()
+        Dim history = Function()
+                          Using cn As New SqlClient.SqlConnection(ConnectionString)
+                              cn.Open()
+                              Using cmd As New SqlClient.SqlCommand("SELECT OrderH_intRefundValueinCents, OrderH_strCancelled FROM tblOrderHistory WHERE OrderH_intCalrevelTransNumber = @Trans", cn)
+                                  cmd.Parameters.AddWithValue("@Trans", transNumber)
+                                  Using rdr = cmd.ExecuteReader()
+                                      rdr.Read()
+                                      Return rdr.GetValue(0).ToString() & "," & rdr.GetValue(1).ToString()
+                                  End Using
+                              End Using
+                          End Using
+                      End Function
+        ' Two tickets one at a time, then the rest: the third ticket and the item (650 cents).
+        For Each refund In {({ticketSequences(0)}, AdultPriceCents, "1500,N"), ({ticketSequences(1)}, AdultPriceCents, "3000,N"),
+                            (CType(Nothing, String()), AdultPriceCents + 650, "5150,Y")}
+            Assert.Equal(0, Order.RefundBooking(transNumber, True, True, True, "A Customer", CinemaId, refund.Item1, False, "", ClientId, False,
+                                                RefundPayment("411111......1111", refund.Item2), AppId, outcome, ConnectionString, True, bookingNumber))
+            Assert.Equal(refund.Item3, history())
+        Next
+        Assert.Equal(1, BookingTests.FindBooking(bookingNumber, False).CancelledStatus)
+    End Sub
+
+    <Fact>
     Public Sub RefundToAnotherCardThanTheBookingsIsRefused()
         Dim outcome As String = ""
         Dim transNumber As Integer
