@@ -30,12 +30,14 @@ Public Class BookingTests
         Assert.Equal(0, order.ProcessOrderValue(outcome))
         Dim pays() As PaymentData = {New PaymentData With {.CardNumber = Card, .CardExpiryMonth = "12", .CardExpiryYear = "2030", .CardType = "VISA",
                                                            .PaymentValueinCents = order.OrderValueinCents, .NameOnCard = "A Customer", .PaymentTypeCode = "VISA"}}
-        Dim ccReceipt, receipt, voucher As Boolean
+        ' The library only clears the card receipt's flag, when the receipt is missing.
+        Dim ccReceipt As Boolean = True, receipt, voucher As Boolean
         Dim historyId As String = ""
         Dim print As Boolean = printTemplate <> ""
         Assert.Equal(0, order.ActionCalrevelPayment("A Customer", unpaid, pays, False, False, print, printTemplate,
                                                     ccReceipt, receipt, voucher, historyId, False, "", "", print, print AndAlso items > 0, outcome))
         Assert.Equal(print, voucher)
+        Assert.True(ccReceipt)
         Assert.True(order.CalrevelBookingNumber > 0, outcome)
         Assert.True(Order.CancelOrderDirect(order.UserId, AppId, ConnectionString, outcome), outcome)
         Return If(historyId = "", 0, CInt(historyId))
@@ -180,6 +182,40 @@ Public Class BookingTests
     End Sub
 
     <Fact>
+    Public Sub CardSavedWithAPaymentPaysAgainAndATokenTheHostNeverIssuedIsDeclined()
+        Const SavedCard As String = "5555555555554444"
+        Dim loyaltyReturn As Integer, outcome As String = ""
+        Dim ccReceipt, receipt, voucher As Boolean, historyId As String = ""
+        Dim payWith = Function(order As Order, pay As PaymentData) As Integer
+                          Assert.True(order.Sessions.Add(BookingSession).Tickets.Add(AdultTicket, 1, AdultPriceCents))
+                          Assert.Equal(0, order.OrderTickets(BookingSession, outcome))
+                          Assert.Equal(0, order.ProcessOrderValue(outcome))
+                          pay.PaymentValueinCents = order.OrderValueinCents
+                          Return order.ActionCalrevelPayment("A Customer", False, {pay}, False, False, False, "", ccReceipt, receipt, voucher, historyId, outcome)
+                      End Function
+        Using order = NewOrder()
+            Assert.Equal(0, order.ValidateLoyaltyMember("testmember", "secret", loyaltyReturn, True, "", ""))
+            Assert.Equal(0, payWith(order, New PaymentData With {.CardNumber = SavedCard, .CardExpiryMonth = "12", .CardExpiryYear = "2030",
+                                                                  .CardType = "MASTERCARD", .NameOnCard = "A Customer", .SaveCardToWallet = True}))
+        End Using
+        Using order = NewOrder()
+            Assert.Equal(0, order.ValidateLoyaltyMember("testmember", "secret", loyaltyReturn, True, "", ""))
+            Dim saved = order.GetCardWallet().Last(Function(c) c.MaskedCardNumber.EndsWith("4444"))
+            Assert.Equal(0, payWith(order, New PaymentData With {.CardAccessToken = saved.AccessToken, .CardType = "MASTERCARD", .NameOnCard = "A Customer"}))
+            Assert.True(order.CalrevelBookingNumber > 0)
+        End Using
+        Using order = NewOrder()
+            Assert.Equal(0, order.ValidateLoyaltyMember("testmember", "secret", loyaltyReturn, True, "", ""))
+            Dim data As New DataServices(AppId, ConnectionString)
+            Assert.True(data.EstablishConnection(outcome))
+            Dim token = Guid.NewGuid().ToString("N")
+            Assert.True(New CardWalletClient(data).AddCard(order.LoyaltyMemberData.MemberID, UidStorageType.LoyaltyUserId, SavedCard, "20301231", token))
+            Dim unknown = order.GetCardWallet().Single(Function(c) New CardWalletClient(data).GetCardToken(c.AccessToken).CardPaymentToken = token)
+            Assert.Equal(-14, payWith(order, New PaymentData With {.CardAccessToken = unknown.AccessToken, .CardType = "MASTERCARD", .NameOnCard = "A Customer"}))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WalletNeedsAMemberWhoLoggedInWithAPassword()
         Dim loyaltyReturn As Integer
         Using order = NewOrder()
@@ -204,6 +240,9 @@ Public Class BookingTests
         ' the history counts the item vouchers as its print items.
         Dim stored = New DataServices(AppId, ConnectionString).GetPrintStream(userId, "V", outcome)
         Assert.Contains("~documentType=Ticket~", CStr(stored.Tables(0).Rows(0)("OrderP_strPrintSteam")))
+        Dim cardReceipt = CStr(New DataServices(AppId, ConnectionString).GetPrintStream(userId, "C", outcome).Tables(0).Rows(0)("OrderP_strPrintSteam"))
+        Assert.Contains("~Amount=28.00~", cardReceipt)
+        Assert.Contains("~CardNumber=411111......1111~", cardReceipt)
         Dim vouchers = New DataServices(AppId, ConnectionString).GetPrintStream(userId, "I", outcome)
         Assert.Contains("~itemCode=0001~", CStr(vouchers.Tables(0).Rows(0)("OrderP_strPrintSteam")))
         Dim confirmation = New DataServices(AppId, ConnectionString).GetOrderConfirmationByHID(CStr(historyId), outcome)

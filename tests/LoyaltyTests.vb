@@ -186,6 +186,28 @@ Public Class LoyaltyTests
     End Sub
 
     <Fact>
+    Public Sub ItemPaidWithPointsShowsItsPointsInTheOrderValue()
+        Dim loyaltyReturn As Integer, outcome As String = ""
+        Using order = NewOrder()
+            Assert.True(order.Sessions.Add(SessionId).Tickets.Add(AdultTicket, 1, AdultPriceCents))
+            Assert.True(order.Concessions.Add("0001", 1))
+            Dim tickets As ArrayList = Nothing, concessions As ArrayList = Nothing
+            Assert.Equal(0, order.ValidateLoyaltyMember(MemberCard, loyaltyReturn, ViaSalesServer, "", ""))
+            Assert.True(order.ItemsAvailableForLtyPointsDiscountPayment(tickets, concessions))
+            Dim popcorn = DirectCast(Assert.Single(concessions), Concession)
+            popcorn.ApplyDiscount = True
+            popcorn.DiscountQty = 1
+            popcorn.PromotionCode = popcorn.DiscountCodeToApply
+            popcorn.PromotionReportCode = popcorn.DiscountCodeToApply
+            Assert.Equal(0, order.OrderTickets(SessionId, outcome))
+            Assert.Equal(0, order.OrderConcessions(False, outcome))
+            Assert.Equal(0, order.ProcessOrderValue(outcome))
+            Assert.True(popcorn.DiscountPointsCost > 0)
+            Assert.Equal(CLng(popcorn.DiscountPointsCost), order.LtyTotalPointsConcessions)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MemberRatesAMovie()
         Dim loyaltyReturn As Integer, outcome As String = ""
         Using order = NewOrder()

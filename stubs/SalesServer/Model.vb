@@ -84,6 +84,7 @@ Namespace Calrevel.Stubs.SalesServer
         Public VoucherBarcode As String = ""
         Public RecognitionId As String = ""
         Public PointsCost As Decimal
+        Public BookingFeePointsRate As Decimal  ' points a currency unit of its booking fee costs
         Public MemberCard As String = ""
         Public Seat As SeatState
         ''' <summary>"" active, "R" refunded, "C" cancelled (removed from a booking).</summary>
@@ -104,6 +105,8 @@ Namespace Calrevel.Stubs.SalesServer
         Public ParentTicketTypeCode As String = ""
         Public PackageGroupNo As Integer
         Public IsBookingFee As Boolean
+        Public IsTicketFee As Boolean           ' the cinema's per-ticket booking fee
+        Public PointsCost As Decimal            ' points paid for its discount
         Public DeliveryId As String = ""
         Public PromoCode As String = ""
         Public Status As String = ""

@@ -6,11 +6,14 @@
 ' gift cards CARD_BALANCE and CARD_EXPIRY.
 '
 ' Rules: a card payment is approved when the number passes the Luhn check and the expiry is not
-' past ("14" invalid card number, "54" expired card otherwise). A gift card (one of the cards
-' listed below) pays from its balance ("51" when the balance is short); CARD_BALANCE tells its
-' balance. A REFUND goes back to a card that the host has charged (found by CARD_TOKEN or card
-' number) up to what is left of those charges ("12" otherwise); to a gift card it adds to the
-' balance. A VOID_PURCHASE reverses one charge by its PAYMENT_TRANSNUMBER (RETURN_PAYTRANSREF).
+' past ("14" invalid card number, "54" expired card otherwise). A CARD_TOKEN that the host issued
+' with an earlier charge pays with the card it stands for (a saved card; the expiry is checked
+' as above); one it never issued is declined ("14"). An approved payment's reply carries its card
+' receipt in PRINT_STREAM, a receipt stream as SalesServerCore.ReceiptStream makes them. A gift
+' card (one of the cards listed below) pays from its balance ("51" when the balance is short);
+' CARD_BALANCE tells its balance. A REFUND goes back to a card that the host has charged (found
+' by CARD_TOKEN or card number) up to what is left of those charges ("12" otherwise); to a gift
+' card it adds to the balance. A VOID_PURCHASE reverses one charge by its PAYMENT_TRANSNUMBER (RETURN_PAYTRANSREF).
 ' LOGPAYMENTHISTORY keeps the record in the payment log. Every charge, refund and void is kept
 ' in the host's ledger.
 '
@@ -45,8 +48,10 @@ Namespace Calrevel.Stubs.SalesServer
         Public ReadOnly PaymentLog As New List(Of String)
         Private _nextRef As Integer = 1
         Private ReadOnly _random As New Random()
+        Private ReadOnly _merchant As Func(Of String)
 
-        Public Sub New()
+        Public Sub New(merchant As Func(Of String))
+            _merchant = merchant
             For Each seed In {New Object() {"6280000000000008", 5000}, New Object() {"6280000000000016", 2000}, New Object() {"6280000000000024", 0}}
                 GiftCards(CStr(seed(0))) = New GiftCard With {.Number = CStr(seed(0)), .BalanceCents = CInt(seed(1)), .Expiry = "203012"}
             Next
@@ -164,9 +169,15 @@ Namespace Calrevel.Stubs.SalesServer
         Private Function Purchase(p As Dictionary(Of String, String), transIdTemp As String) As String
             Dim number As String = Get_(p, "CARD_NO")
             Dim expiry As String = Get_(p, "CARD_EXPIRY")
+            Dim token As String = Get_(p, "CARD_TOKEN")
             Dim amount As Integer
             If Not Integer.TryParse(Get_(p, "AMOUNT"), amount) OrElse amount < 0 Then
                 Return Pairs("RESPONSE_CODE", "13", "RESPONSE_TEXT", "Invalid amount")
+            End If
+            If token <> "" Then
+                Dim issued As LedgerEntry = Ledger.FirstOrDefault(Function(e) e.CardToken = token)
+                If issued Is Nothing Then Return Pairs("RESPONSE_CODE", "14", "RESPONSE_TEXT", "Unknown card token", "AMOUNT", CStr(amount))
+                number = issued.CardNumber
             End If
             Dim code As String = "", text As String = ""
             If Not CheckCard(number, expiry, code, text) Then Return Pairs("RESPONSE_CODE", code, "RESPONSE_TEXT", text, "AMOUNT", CStr(amount))
@@ -180,11 +191,15 @@ Namespace Calrevel.Stubs.SalesServer
                                                .AmountCents = amount, .TransIdTemp = transIdTemp}
             Ledger.Add(entry)
             Dim auth As String = _random.Next(100000, 999999).ToString()
+            Dim cardType As String = If(isGift, "GIFTCARD", CardTypeOf(number))
+            Dim receipt As String = SalesServerCore.Fields("documentType", "CardReceipt", "Merchant", _merchant(), "Date", entry.Stamp.ToString("yyyyMMddHHmmss"),
+                                                           "CardType", cardType, "CardNumber", number.Substring(0, 6) & New String("."c, number.Length - 10) & number.Substring(number.Length - 4),
+                                                           "Amount", SalesServerCore.Money(amount), "AuthCode", auth, "PaymentRef", entry.PayTransRef)
             Dim result As New List(Of String) From {
                 "RESPONSE_CODE", "00", "RESPONSE_TEXT", "Approved", "AUTH_ID", auth, "AUTHORISATIONCODE", auth,
                 "RETURN_PAYTRANSREF", entry.PayTransRef, "TRANSID", entry.PayTransRef,
-                "CARD_TYPE", If(isGift, "GIFTCARD", CardTypeOf(number)), "CARD_CATEGORY", If(isGift, "GIFTCARD", "CREDIT"),
-                "CARD_TOKEN", entry.CardToken, "AMOUNT", CStr(amount)}
+                "CARD_TYPE", cardType, "CARD_CATEGORY", If(isGift, "GIFTCARD", "CREDIT"),
+                "CARD_TOKEN", entry.CardToken, "AMOUNT", CStr(amount), "PRINT_STREAM", receipt}
             If isGift Then result.AddRange({"CARD_BALANCE", CStr(gift.BalanceCents), "CARD_EXPIRY", gift.Expiry})
             Return Pairs(result.ToArray())
         End Function

@@ -47,7 +47,7 @@ Namespace Calrevel.Stubs.SalesServer
         Private ReadOnly _refundTxns As New List(Of RefundTransaction)
         Private ReadOnly _redeemedVouchers As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly _groupInProgress As New Dictionary(Of TxnTicket, String)
-        Private ReadOnly _host As New PaymentHost()
+        Private ReadOnly _host As New PaymentHost(Function() _catalogue.CinemaName)
         Private ReadOnly _random As New Random()
         Private _txnCounter As Integer
         Private ReadOnly _counterFile As String
@@ -404,6 +404,7 @@ Namespace Calrevel.Stubs.SalesServer
             Public VoucherBarcode As String = ""
             Public RecognitionId As String = ""
             Public PointsCost As Decimal
+            Public BookingFeePointsRate As Decimal
             Public MemberCard As String = ""
             Public PackageTickets As List(Of PackagePart)
             Public PackageItems As List(Of PackagePart)
@@ -441,6 +442,7 @@ Namespace Calrevel.Stubs.SalesServer
                                 .RecognitionId = If(CStr(te.Element("RecognitionId")), ""),
                                 .PointsCost = ToInt(CStr(te.Element("PointsCost"))),
                                 .MemberCard = If(CStr(te.Element("ProviderMemberCard")), "")}
+                            Decimal.TryParse(CStr(te.Element("BFeeConvRate")), NumberStyles.Number, CultureInfo.InvariantCulture, r.BookingFeePointsRate)
                             Dim pe As XElement = Nothing
                             If packages.TryGetValue(r.Code, pe) Then
                                 r.PackageTickets = PackageParts(pe, "PackageTickets", "PackageTicket", "T")
@@ -488,6 +490,7 @@ Namespace Calrevel.Stubs.SalesServer
                     Dim r As New TicketRequest With {.Code = f(b).Trim(), .Price = ToInt(f(b + 2), -1)}
                     If len >= 5 Then r.RecognitionId = f(b + 3).Split({"^~^"}, StringSplitOptions.None)(0)
                     If len >= 6 Then r.PointsCost = ToInt(f(b + 5))
+                    If len >= 7 Then Decimal.TryParse(f(b + 6), NumberStyles.Number, CultureInfo.InvariantCulture, r.BookingFeePointsRate)
                     If len >= 15 Then
                         r.MemberCard = f(b + 11)
                         r.VoucherBarcode = f(b + 14).Split(";"c)(0)
@@ -543,7 +546,7 @@ Namespace Calrevel.Stubs.SalesServer
                     planned.Add(New TxnTicket With {.SessionId = session.Id, .TicketTypeCode = tt.Code, .Description = tt.Description, .DescriptionAlt = tt.DescriptionAlt,
                                                     .PriceCents = price, .DiscountRptCode = r.DiscountRptCode, .DiscountValue = r.DiscountValue,
                                                     .VoucherBarcode = r.VoucherBarcode, .RecognitionId = r.RecognitionId, .PointsCost = r.PointsCost,
-                                                    .MemberCard = r.MemberCard, .TaxCode = tt.TaxCode})
+                                                    .BookingFeePointsRate = r.BookingFeePointsRate, .MemberCard = r.MemberCard, .TaxCode = tt.TaxCode})
                 Else
                     ' A package: its component tickets (each with a seat) and items, priced by
                     ' its parts; the package price is what the parts add up to.
@@ -605,7 +608,7 @@ Namespace Calrevel.Stubs.SalesServer
                 txn.Items.Add(it)
             Next
             If _catalogue.BookingFeePerTicket > 0 Then
-                AddBookingFee(txn, _catalogue.BookingFeePerTicket, planned.Count, "")
+                AddBookingFee(txn, _catalogue.BookingFeePerTicket, planned.Count, "", True)
             End If
             Return New CommandResult(0, Reply(c, cmd, t, CStr(m.SeatsAvailable), CStr(Catalogue.SEATS_PER_ROW)))
         End Function
@@ -701,13 +704,13 @@ Namespace Calrevel.Stubs.SalesServer
             If _catalogue.BookingFeePerTicket <= 0 Then Return
             txn.Items.RemoveAll(Function(i) i.IsBookingFee AndAlso i.ItemId = Catalogue.BOOKING_FEE_ITEM AndAlso i.Status = "")
             Dim n As Integer = txn.ActiveTickets.Count()
-            If n > 0 Then AddBookingFee(txn, _catalogue.BookingFeePerTicket, n, "")
+            If n > 0 Then AddBookingFee(txn, _catalogue.BookingFeePerTicket, n, "", True)
         End Sub
 
-        Private Sub AddBookingFee(txn As Txn, feeEach As Integer, quantity As Integer, ticketType As String)
+        Private Sub AddBookingFee(txn As Txn, feeEach As Integer, quantity As Integer, ticketType As String, Optional ticketFee As Boolean = False)
             txn.Items.Add(New TxnItem With {.Sequence = txn.NewSequence(), .ItemId = Catalogue.BOOKING_FEE_ITEM,
                                             .Description = "Booking Fee" & If(ticketType <> "", " (" & ticketType & ")", ""),
-                                            .DescriptionAlt = "Booking Fee", .Quantity = quantity, .PriceEach = feeEach, .IsBookingFee = True})
+                                            .DescriptionAlt = "Booking Fee", .Quantity = quantity, .PriceEach = feeEach, .IsBookingFee = True, .IsTicketFee = ticketFee})
         End Sub
 
         ' ---------------------------------------------------------------- seats
@@ -884,7 +887,7 @@ Namespace Calrevel.Stubs.SalesServer
                 Dim discountPrice As Integer = ToInt(CStr(ce.Element("discountprice")), item.PriceCents)
                 If promo <> "" AndAlso discountQty > 0 AndAlso discountPrice < item.PriceCents Then
                     planned.Add(New TxnItem With {.ItemId = item.Id, .Description = item.Description, .DescriptionAlt = item.DescriptionAlt, .Quantity = discountQty,
-                                                  .PriceEach = discountPrice, .PromoCode = promo, .DeliveryId = deliveryId, .TaxCode = item.TaxCode, .Barcode = item.Barcode})
+                                                  .PriceEach = discountPrice, .PromoCode = promo, .PointsCost = ToInt(CStr(ce.Element("pointscost"))), .DeliveryId = deliveryId, .TaxCode = item.TaxCode, .Barcode = item.Barcode})
                     qty -= discountQty
                 End If
                 If qty > 0 Then

@@ -105,11 +105,11 @@ Namespace Calrevel.Stubs.SalesServer
             Return Convert.ToString(s, CultureInfo.InvariantCulture).Replace("|", "/").Replace("~", "-").Replace("^", " ").Replace("=", ":")
         End Function
 
-        Private Shared Function Money(cents As Integer) As String
+        Friend Shared Function Money(cents As Integer) As String
             Return (cents / 100D).ToString("0.00", CultureInfo.InvariantCulture)
         End Function
 
-        Private Shared Function Fields(ParamArray kv As Object()) As String
+        Friend Shared Function Fields(ParamArray kv As Object()) As String
             Dim sb As New StringBuilder("~")
             For i As Integer = 0 To kv.Length - 2 Step 2
                 sb.Append(V(kv(i))).Append("=").Append(V(kv(i + 1))).Append("~")

@@ -109,11 +109,13 @@ Namespace Calrevel.Stubs.SalesServer
                 New XElement("ConcessionsTotalInCents", txn.ConcessionTotal),
                 New XElement("BookingFeeTotalInCents", txn.BookingFeeTotal)}
             If includeFreight Then fields.Add(New XElement("FreightValueInCents", Freight(txn)))
-            If p(4) = "Y" Then fields.Add(New XElement("TicketFeesTotalInCents", 0))
+            If p(4) = "Y" Then fields.Add(New XElement("TicketFeesTotalInCents", txn.ActiveItems.Where(Function(i) i.IsTicketFee).Sum(Function(i) i.Value)))
             If p(2) = "Y" Then
                 fields.Add(New XElement("LoyaltyTicketsPointsTotal", CInt(txn.ActiveTickets.Sum(Function(x) x.PointsCost))))
-                fields.Add(New XElement("LoyaltyConcessionsPointsTotal", 0))
-                fields.Add(New XElement("LoyaltyBookingFeePointsTotal", 0))
+                fields.Add(New XElement("LoyaltyConcessionsPointsTotal", CInt(txn.ActiveItems.Where(Function(i) Not i.IsBookingFee).Sum(Function(i) i.PointsCost))))
+                ' A ticket whose booking fee converts to points pays its share of the fees at its rate.
+                Dim feeEach As Decimal = If(txn.ActiveTickets.Any(), txn.BookingFeeTotal / 100D / txn.ActiveTickets.Count(), 0D)
+                fields.Add(New XElement("LoyaltyBookingFeePointsTotal", CInt(txn.ActiveTickets.Sum(Function(x) x.BookingFeePointsRate * feeEach))))
             End If
             Return New CommandResult(0, XmlReply(fields.ToArray()))
         End Function
