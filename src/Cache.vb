@@ -37,23 +37,27 @@ Friend Module Cache
     <Obsolete("Please use TryGet instead.")>
     Public Function [Get](ByVal Key As String) As Object
         Dim obj As CacheObject = Nothing
-        If m_dictCache.TryGetValue(Key, obj) AndAlso Not obj.Expired Then
-            Return obj.Value
-        End If
-        ' This runs on both a miss and an expiry. Removing a key that is absent is a no-op, so a
-        ' plain miss raises no error.
-        m_dictCache.Remove(Key)
+        SyncLock m_dictCache
+            If m_dictCache.TryGetValue(Key, obj) AndAlso Not obj.Expired Then
+                Return obj.Value
+            End If
+            ' This runs on both a miss and an expiry. Removing a key that is absent is a no-op, so a
+            ' plain miss raises no error.
+            m_dictCache.Remove(Key)
+        End SyncLock
         Return Nothing
     End Function
 
     Public Function TryGet(ByVal Key As String, ByRef Value As Object) As Boolean
         Dim obj As CacheObject = Nothing
-        If m_dictCache.TryGetValue(Key, obj) AndAlso Not obj.Expired Then
-            Value = obj.Value
-            Return True
-        End If
-        Value = Nothing
-        m_dictCache.Remove(Key)
+        SyncLock m_dictCache
+            If m_dictCache.TryGetValue(Key, obj) AndAlso Not obj.Expired Then
+                Value = obj.Value
+                Return True
+            End If
+            Value = Nothing
+            m_dictCache.Remove(Key)
+        End SyncLock
         Return False
     End Function
 
@@ -74,19 +78,21 @@ Friend Module Cache
     ''' <param name="ExpirationTime">The time after which the value expires</param>
     Public Sub Add(ByVal Key As String, ByVal Value As Object, ByVal ExpirationTime As TimeSpan)
         Dim obj As CacheObject
-        If m_dictCache.ContainsKey(Key) Then
-            obj = m_dictCache(Key)
-            obj.Value = Value
-            ' An update restarts the expiry window. With a one-hour lifetime, an entry updated 50
-            ' minutes after insertion lives for another full hour from the update.
-            obj.TimeStamp = DateTime.Now
-        Else
-            obj = New CacheObject(Key, Value)
-        End If
-        ' Every Add replaces the lifetime. The overload without a time therefore resets a longer
-        ' custom lifetime back to DefaultExpirationTime.
-        obj.ExpirationTime = ExpirationTime
-        m_dictCache(Key) = obj
+        SyncLock m_dictCache
+            If m_dictCache.ContainsKey(Key) Then
+                obj = m_dictCache(Key)
+                obj.Value = Value
+                ' An update restarts the expiry window. With a one-hour lifetime, an entry updated 50
+                ' minutes after insertion lives for another full hour from the update.
+                obj.TimeStamp = DateTime.Now
+            Else
+                obj = New CacheObject(Key, Value)
+            End If
+            ' Every Add replaces the lifetime. The overload without a time therefore resets a longer
+            ' custom lifetime back to DefaultExpirationTime.
+            obj.ExpirationTime = ExpirationTime
+            m_dictCache(Key) = obj
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -94,7 +100,9 @@ Friend Module Cache
     ''' </summary>
     ''' <param name="Key">Value key</param>
     Public Sub Remove(ByVal Key As String)
-        m_dictCache.Remove(Key)
+        SyncLock m_dictCache
+            m_dictCache.Remove(Key)
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -105,10 +113,12 @@ Friend Module Cache
     <Obsolete("Please use TryGet instead.")>
     Public Function Exists(ByVal Key As String) As Boolean
         Dim obj As CacheObject = Nothing
-        If m_dictCache.TryGetValue(Key, obj) AndAlso Not obj.Expired Then
-            Return True
-        End If
-        m_dictCache.Remove(Key)
+        SyncLock m_dictCache
+            If m_dictCache.TryGetValue(Key, obj) AndAlso Not obj.Expired Then
+                Return True
+            End If
+            m_dictCache.Remove(Key)
+        End SyncLock
         Return False
     End Function
 End Module
