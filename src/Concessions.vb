@@ -234,13 +234,18 @@ Public NotInheritable Class Concessions
             'get the concession data, either from the db or an internal structure
             DBConcession = Me.GetConcessionItemData(ItemID)
 
+            If DBConcession.ItemID Is Nothing AndAlso PriceInCents = 0 AndAlso String.IsNullOrEmpty(PromoCode) AndAlso String.IsNullOrEmpty(RecognitionID) Then
+                Throw New System.Exception("CALREVEL: Concession item data could not be read for Item ID " & ItemID)
+            End If
+
             oConcessions = New Concession
 
             With oConcessions
                 .Item_strItemIdI = ItemID
                 .OrderI_intQtyI = Qty
 
-                ' If the lookup failed, the item is still added, but it carries only the
+                ' If the lookup failed and the caller gave a price (zero counts with a promotion
+                ' code or recognition ID), the item is still added, but it carries only the
                 ' values passed in by the caller.
                 If Not (DBConcession.ItemID Is Nothing) Then
                     .ItemHOPK = DBConcession.ItemHOPK
@@ -380,7 +385,6 @@ Public NotInheritable Class Concessions
             ' Return to caller
             With mstructConcessionItems(count)
 
-                .ItemID = ItemID
                 .ItemHOPK = CType(oDataRow("HOPK"), String)
                 .Description = CType(oDataRow("Item_strDescription"), String)
                 .AltDescription = CType(oDataRow("Item_strItemDescriptionAlt"), String)
@@ -399,6 +403,7 @@ Public NotInheritable Class Concessions
                 ' Pickup is required only for "Y", in any letter case. A null value counts as
                 ' not required.
                 .PickupRequired = String.Equals(oDataRow.Field(Of String)("Item_strPickupRequired"), "Y", StringComparison.OrdinalIgnoreCase)
+                .ItemID = ItemID
             End With
 
             Return mstructConcessionItems(count)
@@ -535,6 +540,8 @@ Public NotInheritable Class Concessions
         Dim deliveryCount = 0
 
         For Each o In List
+            If o.OrderI_intQty <= 0 Then Continue For
+
             ' Package children get their delivery elements before their parent item does, in
             ' the same order in which BuildConcessionsXMLString numbered them.
             If o.PackageChildItems IsNot Nothing Then
@@ -546,19 +553,20 @@ Public NotInheritable Class Concessions
                 Next
             End If
 
-            ' Unlike the counter in BuildConcessionsXMLString, this one advances once for
-            ' every item in the list, whether or not a delivery element is written and
-            ' whatever the item's quantity.
-            deliveryCount += 1
-
             Dim deliveryInfo = If(o IsNot Nothing, o.ItemDeliveryInfo, Nothing)
             Dim hasDeliveryInfo = deliveryInfo IsNot Nothing
             Dim hasSession = moParent.Sessions IsNot Nothing AndAlso moParent.Sessions.Session(CInt(o.SessionID)) IsNot Nothing
 
+            ' Like the counter in BuildConcessionsXMLString, this one advances only for items
+            ' with a positive quantity that were given a delivery ID there.
+            If hasDeliveryInfo OrElse hasSession OrElse (o.DeliveryCode <> "" AndAlso o.ShippingCode <> "N") Then
+                deliveryCount += 1
+            End If
+
             If hasDeliveryInfo Then
                 BuildDeliveryInfoElementXml(xmlTextWriter, deliveryInfo, deliveryCount)
             ElseIf hasSession Then
-                Dim oSession = moParent.Sessions(0)
+                Dim oSession = moParent.Sessions.Session(CInt(o.SessionID))
 
                 'Writing for backwards compatibility with an earlier implementation.
                 'If new functionality is not covered by the web client implementation do not include it here.
@@ -693,9 +701,14 @@ Public NotInheritable Class Concessions
 
     Public Function RemoveBySession(ByVal SessionId As String) As Boolean
         ' Used by the Reload Seats functionality
+        Dim bRemoved As Boolean = False
         For ctr As Integer = Me.List.Count - 1 To 0 Step -1
-            If Me.Item(ctr).SessionID = SessionId Then List.RemoveAt(ctr)
+            If Me.Item(ctr).SessionID = SessionId Then
+                List.RemoveAt(ctr)
+                bRemoved = True
+            End If
         Next
+        Return bRemoved
     End Function
 
     Public Function RemoveByItemID(ByVal ItemID As String) As Boolean
