@@ -91,13 +91,16 @@ Partial Public NotInheritable Class DataServices
         oCmd.Parameters.AddWithValue("@ItemDescriptionAlt", If(concession.Item_strItemDescriptionAlt, String.Empty))
         oCmd.Parameters.AddWithValue("@STaxCode", If(concession.STax_strCode, String.Empty))
 
-        ' Failures are logged and not rethrown, so the caller cannot tell whether the row and
-        ' total were written.
+        ' Failures are logged and then rethrown, so the caller knows the row and total may not
+        ' have been written.
+        Dim sOutcome As String = Nothing
         Try
-            ExecuteCmd(oCmd, Nothing)
+            ExecuteCmd(oCmd, sOutcome)
+            If sOutcome <> OUT_OK Then Throw New System.Exception(sOutcome)
         Catch ex As Exception
             oErr = ex
             Utility.ErrorMgr(ErrHandler.Severity.remResolve, oErr.Message, "DataServices.SaveOrderInventoryHistory")
+            Throw
         End Try
     End Sub
 
