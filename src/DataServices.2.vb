@@ -743,7 +743,7 @@ Partial Public NotInheritable Class DataServices
             'Treat as no access until the setting is defined for the cinema
             Return False
         End If
-        tmpResult = CStr(dt.Rows(0)(fieldName))
+        tmpResult = Convert.ToString(dt.Rows(0)(fieldName))
         If String.IsNullOrEmpty(tmpResult) Then
             Return False
         End If
