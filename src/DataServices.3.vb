@@ -612,7 +612,7 @@ Partial Public NotInheritable Class DataServices
                                  ReturnAllLoyaltyTickets,
                                  AreaCategoryCode,
                                  ClientClass,
-                                 String.Empty,
+                                 SalesChannel,
                                  ReturnLoyaltyRewardFlag,
                                  SeparatePaymentBasedTickets,
                                  EnforceChildTicketLogic,
