@@ -289,6 +289,7 @@ Partial Public NotInheritable Class DataServices
                             ' plus a surcharge of 150 gives 1400, which becomes 14.00 for the
                             ' loyalty price and points calculations.
                             iLoyaltyTicketPrice = Utility.Nz(NewRow.Item("Price_intTicket_Price"), 0) + Utility.Nz(NewRow.Item("Price_intSurcharge"), 0)
+                            dOrderTicketPrice = 0
                             If iLoyaltyTicketPrice > 0 Then
                                 dOrderTicketPrice = CDec(iLoyaltyTicketPrice / 100)
                             End If
@@ -614,6 +615,9 @@ Partial Public NotInheritable Class DataServices
         End Try
 
 
+        If ods Is Nothing OrElse ods.Tables.Count = 0 OrElse ods.Tables(0).Rows.Count = 0 Then
+            Return Nothing
+        End If
         Return ods.Tables(0).Rows(0)
     End Function
 
@@ -681,7 +685,7 @@ Partial Public NotInheritable Class DataServices
     ''' </summary>
     Public Function GetShowtimesForPrint(ByVal CinemaId As String, _
                                     ByVal BizStartTimeOfDay As Integer, _
-                                    ByVal ClientClass As String, ByVal Outcome As String) As DataSet
+                                    ByVal ClientClass As String, ByRef Outcome As String) As DataSet
 
         Return GetShowtimesForPrint(CinemaId, BizStartTimeOfDay, ClientClass, "Y", "", Outcome)
 
@@ -695,7 +699,7 @@ Partial Public NotInheritable Class DataServices
                                          ByVal ClientClass As String, _
                                          ByVal ShowEventSessions As String, _
                                          ByVal EventCode As String, _
-                                         ByVal Outcome As String) As DataSet
+                                         ByRef Outcome As String) As DataSet
 
         Return GetShowtimesForPrint(CinemaId, BizStartTimeOfDay, ClientClass, ShowEventSessions, EventCode, "", Outcome)
 
@@ -710,15 +714,15 @@ Partial Public NotInheritable Class DataServices
                                          ByVal ShowEventSessions As String, _
                                          ByVal EventCode As String, _
                                          ByVal CinOpID As String, _
-                                         ByVal Outcome As String) As DataSet
+                                         ByRef Outcome As String) As DataSet
 
         Return GetShowtimesForPrint(CinemaId, BizStartTimeOfDay, ClientClass, ShowEventSessions, EventCode, CinOpID, False, Outcome)
 
     End Function
 
     ''' <summary>
-    ''' Outcome is passed ByVal in these overloads, so the caller never sees the result text. A
-    ''' Nothing return is the only sign of failure, and a failed connection is not logged.
+    ''' Returns Nothing on failure, with the error text in Outcome. A failed connection is not
+    ''' logged.
     ''' </summary>
     Public Function GetShowtimesForPrint(ByVal CinemaId As String, _
                                         ByVal BizStartTimeOfDay As Integer, _
@@ -727,7 +731,7 @@ Partial Public NotInheritable Class DataServices
                                         ByVal EventCode As String, _
                                         ByVal CinOpID As String, _
                                         ByVal OrderByFilmSequence As Boolean, _
-                                        ByVal Outcome As String) As DataSet
+                                        ByRef Outcome As String) As DataSet
 
         Dim lsMessage As String = ""
         Dim lPriceParams(1, 6) As String
@@ -736,6 +740,7 @@ Partial Public NotInheritable Class DataServices
 
         Try
             If Not EstablishConnection(lsMessage) Then
+                Outcome = "Could Not Connect: " & lsMessage
                 Return Nothing
             End If
 
@@ -764,6 +769,7 @@ Partial Public NotInheritable Class DataServices
             Return GetDataSet("spGetShowtimesForPrint", lPriceParams, Outcome)
 
         Catch ex As Exception
+            Outcome = ex.Message
             Call Utility.ErrorMgr(ErrSource.DB, ex.Message(), CLASSNAME & "GetShowtimesForPrint", msConfigUtilAppName)
             Return Nothing
         Finally
