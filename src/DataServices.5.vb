@@ -511,7 +511,7 @@ Partial Public NotInheritable Class DataServices
       parameters(1, 5) = CinemaId
 
       dsCir = GetDataSet("spGetCinemas", parameters, Outcome)
-      If dsCir.Tables.Count > 0 AndAlso dsCir.Tables(0).Rows.Count > 0 Then
+      If dsCir IsNot Nothing AndAlso dsCir.Tables.Count > 0 AndAlso dsCir.Tables(0).Rows.Count > 0 Then
         drCir = dsCir.Tables(0).Rows(0)
         Dim validationSetting As String = CStr(Utility.Nz(drCir("Cinema_strAllowOnlineVoucherValidation"), ""))
         ds = New DataSet()
@@ -529,7 +529,8 @@ Partial Public NotInheritable Class DataServices
       End If
 
     Catch ex As Exception
-      ' As in GetCinemaSofaSetting, Outcome is left unchanged when an exception is logged.
+      ' Unlike GetCinemaSofaSetting, Outcome carries the message when an exception is logged.
+      Outcome = ex.Message
       Utility.ErrorMgr(0, ex.Message, "DataServices.GetCinemaOVVSetting", msConfigUtilAppName)
       Return Nothing
     Finally
