@@ -520,10 +520,10 @@ Partial Public NotInheritable Class DataServices
                     If Not OutData.ContainsKey(KeyName) Then
                         OutData.Add(KeyName, KeyValue)
                     End If
-                    Remaining = Mid(Remaining, CInt(DelimPos + 1))
-                    DelimPos = InStr(1, Remaining, Delimiter)
-                    EqualsPos = InStr(1, Remaining, "=")
                 End If
+                Remaining = Mid(Remaining, CInt(DelimPos + 1))
+                DelimPos = InStr(1, Remaining, Delimiter)
+                EqualsPos = InStr(1, Remaining, "=")
             Loop While DelimPos > 0
 
             Return True
