@@ -127,7 +127,7 @@ Partial Public NotInheritable Class DataServices
 
 #Region "GetPrintStream"
 
-    Public Function GetPrintStream(ByVal UserId As String, ByVal PrintDocType As String, ByVal Outcome As String) As DataSet
+    Public Function GetPrintStream(ByVal UserId As String, ByVal PrintDocType As String, ByRef Outcome As String) As DataSet
 
         Dim ErrorString As String = ""
         ' The layout is row 0 for parameter names and row 1 for their values, with one column
@@ -199,7 +199,7 @@ Partial Public NotInheritable Class DataServices
     ''' An empty names array returns Nothing before any connection is made. The caller's array
     ''' is changed in place: each element is replaced by its quoted, upper-cased literal.
     ''' </summary>
-    Public Function GetConfigSettingList(names As String(), outcome As String) As DataSet
+    Public Function GetConfigSettingList(names As String(), ByRef outcome As String) As DataSet
 
         ' handle edge case: querying for no config settings returns nothing
         If (names.Length = 0) Then
@@ -630,19 +630,19 @@ Partial Public NotInheritable Class DataServices
 #Region "DataSvcPause"
 
     ''' <summary>
-    ''' Blocks the calling thread by polling VB's Timer, which counts seconds since midnight,
-    ''' until WaitSecs seconds have passed.
+    ''' Blocks the calling thread by polling the system clock until WaitSecs seconds have
+    ''' passed.
     ''' </summary>
     Private Sub DataSvcPause(ByVal WaitSecs As Integer)
         Dim sPause As Double
         Dim sStart As Double
 
 
-        sStart = Timer
-        sPause = Timer + WaitSecs
+        sStart = Date.UtcNow.Ticks / TimeSpan.TicksPerSecond
+        sPause = sStart + WaitSecs
 
         Do
-        Loop Until Timer > sPause
+        Loop Until Date.UtcNow.Ticks / TimeSpan.TicksPerSecond > sPause
 
     End Sub
 
