@@ -32,10 +32,11 @@ Partial Public NotInheritable Class DataServices
 
 		Outcome = OUT_OK
 		Try
-			' A blank or all-space e-mail returns ALREADY_EXISTS rather than FAIL, with Outcome
-			' still "OK". Callers cannot take that result as proof that a record exists.
+			' A blank or all-space e-mail returns FAIL, with Outcome saying that an e-mail
+			' address is required.
 			If MemberEmail.Trim = "" Or MemberEmail Is Nothing Then
-				Return CreateMbr.ALREADY_EXISTS
+				Outcome = "Must specify a Member Email."
+				Return CreateMbr.FAIL
 			End If
 
 			'get DB connection
