@@ -176,7 +176,7 @@ Partial Public NotInheritable Class DataServices
         mdtmDateTimeStartOfLastAction = Now
         Outcome = OUT_OK
         Try
-            If moCnn.State = ConnectionState.Closed Then
+            If moCnn Is Nothing OrElse moCnn.State = ConnectionState.Closed Then
                 EstablishConnection(Outcome)
             End If
             With mocmd
@@ -371,6 +371,7 @@ Partial Public NotInheritable Class DataServices
             ' Opens the connection if needed, and Dispose in Finally closes it again, so each call
             ' costs one open and one close.
             If Not EstablishConnection(msOutcome) Then
+                Outcome = String.Concat("Could Not Connect: ", msOutcome)
                 Return Nothing
             Else
                 With mocmd
@@ -385,6 +386,7 @@ Partial Public NotInheritable Class DataServices
             End If
 
         Catch ex As Exception
+            Outcome = ex.Message
             Utility.ErrorMgr(0, ex.ToString, CLASSNAME + "GetSQLDataSet", msConfigUtilAppName)
             Return Nothing
         Finally
@@ -549,6 +551,9 @@ Partial Public NotInheritable Class DataServices
                 Try
                     rc = mocmd.ExecuteNonQuery()
                 Catch dbEx As SqlException
+                    If Tranx.Connection IsNot Nothing Then
+                        Tranx.Rollback()
+                    End If
                     HandleDataException(dbEx, "ExecuteBuffer", bIsDeadlock, SQLcmd)
                     If bIsDeadlock Then
                         Return False 'returns False for deadlock
@@ -570,8 +575,8 @@ Partial Public NotInheritable Class DataServices
             End If
             ' Lists each statement with its index for the error log.
             msg = ". Buffer Contents: "
-            For i = 0 To SQLInputBuffer.GetUpperBound(0)
-                msg = msg + CStr(i) + ". " + SQLInputBuffer(i)
+            For mi = 0 To SQLInputBuffer.GetUpperBound(0)
+                msg = msg + CStr(mi) + ". " + SQLInputBuffer(mi)
             Next
             Utility.ErrorMgr(0, "Error: " + ex.ToString + " at Buffer point: " + _
                              CStr(i) + msg, CLASSNAME + "ExecuteBuffer", msConfigUtilAppName)
@@ -674,6 +679,7 @@ Partial Public NotInheritable Class DataServices
                     rc = .ExecuteNonQuery
 
                 Catch dbEx As SqlException
+                    Outcome = dbEx.Message
                     HandleDataException(dbEx, "ExecuteCmd_2", bIsDeadlock, SProcName)
                     If bIsDeadlock Then
                         ' 1205 is the SQL Server deadlock error number. The negative value lets
