@@ -137,6 +137,7 @@ Public Class OfflineTask
                 Me.NotifyOp("Checking Connectivity to currently Offline Cinema '" & strCinemaId & "'")
                 ErrMsg = ""
                 ' A fresh proxy is created for each cinema.
+                If vssProxy IsNot Nothing Then vssProxy.Dispose()
                 vssProxy = SalesSrvrProxy.CreateProxy(m_strAppID)
                 If Not SetVSSConnectState(strCinemaId, vssProxy) Then blnFailConnect = True
 
@@ -270,6 +271,7 @@ Public Class OfflineTask
                     strCinemaId = row("OrderH_strCinemaId")
                     blnOnline = False
 
+                    If vsss IsNot Nothing Then vsss.Dispose()
                     vsss = SalesSrvrProxy.CreateProxy(m_strAppID)
 
                     If SetVSSConnectState(strCinemaId, vsss) Then
@@ -542,7 +544,7 @@ Public Class OfflineTask
                 Me.NotifyOp("Order: " & OrderHistoryID & " - Failed to Move into Calrevel System. VSS Return Code: " & rc)
             End If
 
-            Return True
+            Return rc = 0
 
         Catch ex3 As Exception
             Me.NotifyOp("Order: " & OrderHistoryID & " - Failed to Move into Calrevel System. Unexpected Exception: " & ex3.Message)
