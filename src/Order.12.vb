@@ -402,7 +402,7 @@ Partial Public Class Order
     ''' <summary>
     ''' Copies the current order's row into the cancelling queue via spMoveOrderForCancelling.
     ''' </summary>
-    Public Function MoveOrderForCancelling(ByVal Outcome As String) As Boolean
+    Public Function MoveOrderForCancelling(ByRef Outcome As String) As Boolean
         Dim strCinemaID As String
         Dim strTransIdTemp As String
         Dim iStatus As Integer
