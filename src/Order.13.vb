@@ -126,7 +126,9 @@ Partial Public Class Order
             Params = New String(1, 0) {}
             Params(0, 0) = "UserId"
             Params(1, 0) = UserId
-            oData.ExecuteCmd("spDeleteOrder", Params, Outcome)
+            If oData.ExecuteCmd("spDeleteOrder", Params, Outcome) < 0 Then
+                Return False
+            End If
             Return True
         Catch ex As Exception
             Outcome = "Error Encountered in CancelOrderDirect: " & ex.Message.ToString
@@ -313,7 +315,7 @@ Partial Public Class Order
         End Try
 
     End Function
-    Private Function RehydrateOrderFromHistory(ByVal OrderHistoryID As Integer, ByVal Outcome As String) As Boolean
+    Private Function RehydrateOrderFromHistory(ByVal OrderHistoryID As Integer, ByRef Outcome As String) As Boolean
 
         Dim Params As String(,)
         Dim TransIdNew As String = ""
@@ -389,8 +391,6 @@ Partial Public Class Order
 
         Dim TransIdNew As String
 
-        Dim oSalesSrvr As ISalesSrvrProxy = SalesSrvrProxy.CreateProxy(msConfigUtilAppName, msConnectionString, msUserID, _enableSalesServerDecompression)
-
         Dim Sql As String
         ' The connection is checked before the mode, so a failed connection returns -2 even for an
         ' unsupported mode.
@@ -400,6 +400,8 @@ Partial Public Class Order
             Outcome = "Function Not Supported"
             Return -8
         End If
+
+        Dim oSalesSrvr As ISalesSrvrProxy = SalesSrvrProxy.CreateProxy(msConfigUtilAppName, msConnectionString, msUserID, _enableSalesServerDecompression)
 
         Try
             If Not oSalesSrvr.Init(msCinemaID, msClientID, Me.IsOfflineTransaction, Me.IsOfflineUpload, False, msClientClass) Then
@@ -461,10 +463,10 @@ Partial Public Class Order
         ' Returns true if Booking is available for modification
         If Not EstablishDataConnection() Then Return True
 
+        Dim tblOrder As SqlDataReader = Nothing
         Try
             Dim CalrevelBookingNo As Integer
             Dim CinemaID As String
-            Dim tblOrder As SqlDataReader
 
 
             Dim No As Object
@@ -525,7 +527,9 @@ Partial Public Class Order
             Return False
 
         Finally
-
+            If tblOrder IsNot Nothing AndAlso Not tblOrder.IsClosed Then
+                tblOrder.Close()
+            End If
         End Try
 
     End Function
