@@ -124,8 +124,8 @@ Partial Public Class Order : Implements IDisposable
             End If
 
             ' The request string is a leading "|" followed by name|value| pairs, for example
-            ' "|CARD_NO|...|AMOUNT|1250|CLIENT_ID|...|". A value containing "|" shifts every
-            ' later pair for the receiver. A negative amount is written as, for example,
+            ' "|CARD_NO|...|AMOUNT|1250|CLIENT_ID|...|". A "|" in an extra param's value is sent
+            ' as a space, so it cannot shift later pairs. A negative amount is written as, for example,
             ' "-500".
             sPayParams = "|"
             ' add params that are common to settle and reserve Sales/Web Server interfaces
@@ -141,7 +141,7 @@ Partial Public Class Order : Implements IDisposable
             ' Hashtable order is unspecified, so the extra params follow the fixed ones in no
             ' set order, and the receiver must match them by name.
             Do Until oParamDict.MoveNext = False
-                sPayParams = sPayParams & oParamDict.Key & "|" & oParamDict.Value & "|"
+                sPayParams = sPayParams & oParamDict.Key & "|" & Replace(oParamDict.Value & "", "|", " ") & "|"
             Loop
 
             If UseRemotePayment Then
