@@ -281,6 +281,7 @@ Partial Public Class Order
                                 ' The reply is read as key and value pairs with keys at even
                                 ' positions. Any RESPONSE_CODE other than "00" is a decline, and
                                 ' RESPONSE_TEXT, if present, becomes the Outcome.
+                                Dim bVoidDeclined As Boolean = False
                                 For j As Integer = 0 To remotePayArr.GetUpperBound(0) Step 2
                                     If remotePayArr(j) = "RESPONSE_CODE" Then
                                         If remotePayArr(j + 1) <> "00" Then
@@ -296,6 +297,7 @@ Partial Public Class Order
                                             Utility.ErrorMgr(0, "Error voiding payment type " & PayData.CardType & " - " & Outcome, "Order.PaymentPostChargeVoid", msConfigUtilAppName)
                                             PayData.PaymentStatusI = "VF"
                                             UpdatePaymentLine(PayData)
+                                            bVoidDeclined = True
                                         End If
                                     ElseIf remotePayArr(j) = "CARD_BALANCE" Then
                                         ' A failure storing the balance is ignored, so it never
@@ -309,14 +311,15 @@ Partial Public Class Order
                                         End Try
                                     End If
                                 Next j
+                                If bVoidDeclined Then Continue For
                                 PayData.PaymentStatusI = "V"
                                 UpdatePaymentLine(PayData)
 
                                 'Add the details of the payment void to the Payment Void VSS Server command
                                 If sRemote = "VSS" Then
-                                    ' PaymentVoidSB is declared outside the loop and never
-                                    ' cleared, so each PaymentVoidEx call also carries the card
-                                    ' details of every earlier VSS payment voided in this call.
+                                    ' PaymentVoidSB is declared outside the loop and is
+                                    ' cleared before each payment's details are added.
+                                    PaymentVoidSB.Length = 0
                                     PaymentVoidSB.Append("|CARDNUMBER|" & PayData.CardNumber & "|CARDTYPE|" & PayData.CardType & "|CARDNAME|" & PayData.NameOnCard & "|PAYMENTCATEGORY|" & PayData.PaymentTenderCategory & "|")
                                     Utility.InitVSSParams(visParams)
                                     visParams.Param1 = CStr(PayData.BillingValueInCents)
