@@ -86,7 +86,7 @@ Partial Public Class Order
             ' The first session ticket with the package's group number is handled and the method
             ' returns. The package ticket's own status decides whether that session entry is
             ' removed or the package is marked BD.
-            For i = 0 To Session.Tickets.Count
+            For i = 0 To Session.Tickets.Count - 1
                 If Session.Tickets(i).PackageGroupNo = ticket.PackageGroupNo Then
                     Select Case ticket.Status
                         Case "", "S"
