@@ -606,11 +606,11 @@ Partial Public Class Order
     ''' <summary>
     ''' This overload sends the request with no data items.
     ''' </summary>
-    Private Function ExecuteLoyaltyRequest(ByVal RequestType As String, ByVal RequestParams As String, ByRef ReturnData As String, ByVal Outcome As String) As Integer
+    Private Function ExecuteLoyaltyRequest(ByVal RequestType As String, ByVal RequestParams As String, ByRef ReturnData As String, ByRef Outcome As String) As Integer
         Return ExecuteLoyaltyRequest(RequestType, RequestParams, "", ReturnData, Outcome)
     End Function
 
-    Private Function ExecuteLoyaltyRequest(ByVal RequestType As String, ByVal RequestParams As String, ByVal RequestDataItems As String, ByRef ReturnData As String, ByVal Outcome As String) As Integer
+    Private Function ExecuteLoyaltyRequest(ByVal RequestType As String, ByVal RequestParams As String, ByVal RequestDataItems As String, ByRef ReturnData As String, ByRef Outcome As String) As Integer
 
         Const METHOD_NAME As String = "Order.ExecuteLoyaltyRequest"
         ' A new proxy is created for each request and disposed in Finally on every path.
@@ -700,7 +700,7 @@ Partial Public Class Order
     ''' <summary>
     ''' This overload sends the local request with no data items.
     ''' </summary>
-    Private Function ExecuteLoyaltyRequestLocal(ByVal CardType As String, ByVal RequestType As String, ByVal RequestParams As String, ByVal LoyaltySettings As String, ByRef ReturnData As String, ByVal Outcome As String) As Integer
+    Private Function ExecuteLoyaltyRequestLocal(ByVal CardType As String, ByVal RequestType As String, ByVal RequestParams As String, ByVal LoyaltySettings As String, ByRef ReturnData As String, ByRef Outcome As String) As Integer
         Return ExecuteLoyaltyRequestLocal(CardType, RequestType, RequestParams, "", LoyaltySettings, ReturnData, Outcome)
     End Function
 
