@@ -26,6 +26,7 @@ Partial Public Class Order
         Dim moDeliveryItem As Delivery
         Dim moTicketItem As Ticket
         Dim moTicketParent As Ticket = Nothing
+        Dim moPackageParents As New List(Of Ticket)
         Dim RecordsFound As Boolean
 
         'Init
@@ -375,6 +376,7 @@ Partial Public Class Order
                                 'we need to locate the parent subticket
                                 mlngPackageGroupNo = .Item("OrderI_intPackageGroupNo")
                                 moTicketParent = GetTicketPackageParent(mlngPackageGroupNo)
+                                If moTicketParent IsNot Nothing AndAlso Not moPackageParents.Contains(moTicketParent) Then moPackageParents.Add(moTicketParent)
                             End If
 
                             If moTicketParent Is Nothing Then
@@ -529,43 +531,45 @@ Partial Public Class Order
                 Next
 
                 'add package child items to ticket package concessions
-                If moTicketParent IsNot Nothing AndAlso moTicketParent.PackageConcessions IsNot Nothing Then
+                For Each moTicketParent In moPackageParents
+                    If moTicketParent IsNot Nothing AndAlso moTicketParent.PackageConcessions IsNot Nothing Then
 
-                    For Each packageConcession As Concession In moTicketParent.PackageConcessions
+                        For Each packageConcession As Concession In moTicketParent.PackageConcessions
 
-                        Dim inventoryDataRef(1, 0) As String
-                        inventoryDataRef(0, 0) = "@InventoryId"
-                        inventoryDataRef(1, 0) = CStr(packageConcession.OrderI_intInventoryId)
+                            Dim inventoryDataRef(1, 0) As String
+                            inventoryDataRef(0, 0) = "@InventoryId"
+                            inventoryDataRef(1, 0) = CStr(packageConcession.OrderI_intInventoryId)
 
-                        Dim packageChildReader As SqlDataReader = moData.GetDataReader("spGetOrderInvPackageChildren", inventoryDataRef, Outcome)
+                            Dim packageChildReader As SqlDataReader = moData.GetDataReader("spGetOrderInvPackageChildren", inventoryDataRef, Outcome)
 
-                        If Outcome <> "OK" Or packageChildReader Is Nothing Then
-                            Return False
-                        End If
+                            If Outcome <> "OK" Or packageChildReader Is Nothing Then
+                                Return False
+                            End If
 
-                        Do While packageChildReader.Read
-                            With packageChildReader
+                            Do While packageChildReader.Read
+                                With packageChildReader
 
-                                If packageConcession.PackageChildItems Is Nothing Then
-                                    packageConcession.PackageChildItems = New List(Of ConcessionPackageChildItem)
-                                End If
+                                    If packageConcession.PackageChildItems Is Nothing Then
+                                        packageConcession.PackageChildItems = New List(Of ConcessionPackageChildItem)
+                                    End If
 
-                                Dim packageChildItem As New ConcessionPackageChildItem()
-                                packageChildItem.ItemId = Nz(.Item("Item_strItemId"), Nothing)
-                                packageChildItem.PriceInCents = Nz(.Item("OrderIPC_intPriceInCents"), 0)
-                                packageChildItem.Quantity = Nz(.Item("OrderIPC_intQty"), 1)
-                                packageChildItem.ParentAlternateItemId = Nz(.Item("OrderIPC_strParentAlternateItemId"), Nothing)
+                                    Dim packageChildItem As New ConcessionPackageChildItem()
+                                    packageChildItem.ItemId = Nz(.Item("Item_strItemId"), Nothing)
+                                    packageChildItem.PriceInCents = Nz(.Item("OrderIPC_intPriceInCents"), 0)
+                                    packageChildItem.Quantity = Nz(.Item("OrderIPC_intQty"), 1)
+                                    packageChildItem.ParentAlternateItemId = Nz(.Item("OrderIPC_strParentAlternateItemId"), Nothing)
 
-                                packageConcession.PackageChildItems.Add(packageChildItem)
+                                    packageConcession.PackageChildItems.Add(packageChildItem)
 
-                            End With
-                        Loop
+                                End With
+                            Loop
 
-                        packageChildReader.Close()
+                            packageChildReader.Close()
 
-                    Next
+                        Next
 
-                End If
+                    End If
+                Next
 
                 moDataReader = moData.GetDataReader("spGetOrderDeliveryDetail", moDataRef, Outcome)
                 If Outcome <> "OK" Or moDataReader Is Nothing Then Return False
