@@ -712,10 +712,9 @@ Partial Public Class Order : Implements IDisposable
   Public Function VoidLoyaltyRecognition(ByVal MsgBuilder As MsgBuilder, ByRef LoyaltyReturn As Int32, ByVal LoyaltyViaSalesSrvr As Boolean, ByVal LoyaltyLocalSettings As String, ByRef Outcome As String) As Integer
 
       Try
-          ' The helper's result is not returned, so on the normal path this function returns 0
-          ' whatever the loyalty service answered. Callers must read LoyaltyReturn and Outcome
-          ' for the real result. Only an exception gives -3.
-          PerformPreBuiltLoyaltyRequest(MsgBuilder, LoyaltyReturn, LoyaltyViaSalesSrvr, LoyaltyLocalSettings, Outcome)
+          ' The helper's result is returned: the transport code when the request fails,
+          ' otherwise the loyalty service's code. Only an exception gives -3.
+          Return PerformPreBuiltLoyaltyRequest(MsgBuilder, LoyaltyReturn, LoyaltyViaSalesSrvr, LoyaltyLocalSettings, Outcome)
 
       Catch ex As Exception
           Outcome = ex.Message.ToString
@@ -740,10 +739,10 @@ Partial Public Class Order : Implements IDisposable
   Public Function CompleteLoyaltyTransaction(ByVal MsgBuilder As MsgBuilder, ByRef LoyaltyReturn As Int32, ByVal LoyaltyViaSalesSrvr As Boolean, ByVal LoyaltyLocalSettings As String, ByRef Outcome As String) As Integer
 
       Try
-          ' As with the void call, the helper's result is dropped, so a call that completes
-          ' returns 0 even when the service reports an error. Check LoyaltyReturn. An exception
+          ' As with the void call, the helper's result is returned, so a service error or a
+          ' transport failure gives a non-zero code. An exception
           ' thrown by the helper lands in the Catch below and gives -3.
-          PerformPreBuiltLoyaltyRequest(MsgBuilder, LoyaltyReturn, LoyaltyViaSalesSrvr, LoyaltyLocalSettings, Outcome)
+          Return PerformPreBuiltLoyaltyRequest(MsgBuilder, LoyaltyReturn, LoyaltyViaSalesSrvr, LoyaltyLocalSettings, Outcome)
       Catch ex As Exception
           Outcome = ex.Message.ToString
           ' log and display error message - no entry in language label file as should never occur
