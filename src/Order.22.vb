@@ -842,8 +842,8 @@ Partial Public Class Order
 						Outcome = "This order contains voucher tickets that are invalid"
 					Case Else
 						Dim s As String
-						Outcome = "Error occurred while validating voucher."
 						s = "Error occurred while validating voucher. VSS Result Code:" & rVal & " Details:" & Outcome
+						Outcome = "Error occurred while validating voucher."
 						Utility.ErrorMgr(rVal, s, "Order.ValidateVoucher", msConfigUtilAppName)
 				End Select
 			Else
