@@ -566,8 +566,8 @@ Partial Public Class Order
                 Case 1
                     Outcome = "This cinema has not been setup to allow group bookings"
                 Case Else
-                    Outcome = "Error occurred while checking group booking status."
                     ErrorMgr(iResult, "Error occurred while checking group booking status. VSS Result Code:" & CStr(iResult) & " Details:" & Outcome, "Order.GetGroupBookingSeatStatus", msConfigUtilAppName)
+                    Outcome = "Error occurred while checking group booking status."
             End Select
 
             Return iResult
