@@ -795,14 +795,14 @@ Partial Public Class Order
         If Me.LoyaltyMemberData Is Nothing OrElse String.IsNullOrEmpty(Me.LoyaltyMemberData.MemberID) Then
             Throw New LoyaltyMemberRequiredException("Can not retrieve cards from wallet if no loyalty member associated to the order")
         End If
-        If Not Me.MemberUsedPassword() Then
-            Throw New SecureLoyaltyLoginRequiredException("Can not retrieve cards from wallet if the loyalty member was not validated by their username and password")
-        End If
-
         ' A database connection failure is logged and returns Nothing instead of throwing.
         If Not Me.EstablishDataConnection Then
             ErrorMgr(0, "Failed to retrieve cards from wallet. Could not connect to database.", "Calrevel.Connect.WebClient.GetCardWallet")
             Return Nothing
+        End If
+
+        If Not Me.MemberUsedPassword() Then
+            Throw New SecureLoyaltyLoginRequiredException("Can not retrieve cards from wallet if the loyalty member was not validated by their username and password")
         End If
 
         Dim client As CardWalletClient = New CardWalletClient(moData)
