@@ -130,6 +130,7 @@ Partial Class Order
 			Dim cinemaOrder As New Order(tempUserId, msConfigUtilAppName, errorText, False)
 			cinemaOrder.ClientID = orderClientId
 			Dim loadResult As Integer = cinemaOrder.LoadBookingFromCinema(orderId, msConfigUtilAppName, errorText)
+			cinemaOrder.Dispose()
 
 			Dim deleteParams(1, 0) As String
 			deleteParams(0, 0) = "UserId"
