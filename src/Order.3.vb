@@ -473,7 +473,13 @@ Partial Public Class Order
                         Else
                             'Tickets that have a deleted status should not be deleted from the database
                             'Deleting them is the responsibility of the CALL center only
-                            sTicketList &= CStr(oTicketX.TicketID) & ", "
+                            If oTicketX.IsTicketPackage Then
+                                For Each oTicket As Ticket In oTicketX.PackageTickets
+                                    sTicketList &= CStr(oTicket.TicketID) & ", "
+                                Next
+                            Else
+                                sTicketList &= CStr(oTicketX.TicketID) & ", "
+                            End If
 
                         End If
 
@@ -670,10 +676,14 @@ Partial Public Class Order
                             aParams(0, 4) = "@OrderIPC_strParentAlternateItemId" : aParams(1, 4) = item.ParentAlternateItemId
                             aParams(0, 5) = "@Order_strUserId" : aParams(1, 5) = UserId
                             iRtn = moData.ExecuteReturnCmd("spAddOrderInvPackageChild", aParams, oSQLTrnsX, Outcome)
-                            ' A child that returns an ID below 1 stops the remaining children of
-                            ' this item. The parent record is judged only by intInventoryId.
+                            ' A child that returns an ID below 1 rolls back the whole transaction
+                            ' before returning False.
                             If iRtn < 1 Then
-                                Exit For
+                                Outcome = "Error Persisting Order Inventory - Package Children"
+                                oSQLTrnsX.Rollback()
+                                oSQLTrnsX.Dispose()
+                                ErrorMgr(0, Outcome, "Order.PersistOrder", msConfigUtilAppName)
+                                Return False
                             End If
                         Next
                     End If
@@ -762,7 +772,10 @@ Partial Public Class Order
                 Catch ex As SqlException
                     ' Only SqlException is caught here; any other exception from Commit reaches
                     ' the outer Catch.
-                    oSQLTrnsX.Rollback()
+                    Try
+                        oSQLTrnsX.Rollback()
+                    Catch
+                    End Try
                     Outcome = "Error Committing DB Commands: " & ex.Message.ToString
                     Utility.ErrorMgr(0, Outcome, "Order.PersistOrder", msConfigUtilAppName)
                     Return False
