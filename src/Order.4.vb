@@ -318,6 +318,7 @@ Partial Public Class Order : Implements IDisposable
         loSession = Me.Sessions.Session(SessionId)
         If loSession Is Nothing Then
             loException = New Exception("CALREVEL: The Selected Session does not exist in the Current Order")
+            moSalesSrvrProxy.Dispose()
             Throw loException
         End If
 
@@ -330,6 +331,7 @@ Partial Public Class Order : Implements IDisposable
 
             If Not Me.IsOfflineTransaction Then
                 loException = New Exception("CALREVEL: The Selected Cinema Could Not be Contacted")
+                moSalesSrvrProxy.Dispose()
                 Throw loException
             End If
 
@@ -337,6 +339,7 @@ Partial Public Class Order : Implements IDisposable
 
         If Not EstablishDataConnection() Then
             Outcome = "Error Cancelling Order - Could Not Connect to DB "
+            moSalesSrvrProxy.Dispose()
             Return -2
         End If
 
@@ -530,6 +533,7 @@ Partial Public Class Order : Implements IDisposable
                         retVal = loSession.SetReservedSeatData(moSalesSrvrProxy, Outcome)
                     End If
                     'Check for existing booked seats
+                    mbExistingBookedSeats = False
                     For Each ptic As Ticket In loSession.Tickets
                         If ptic.Status = "B" Then
                             mbExistingBookedSeats = True
