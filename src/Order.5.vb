@@ -50,7 +50,7 @@ Partial Public Class Order
         Dim lnReturn As Int32
 
         'Get a Copy of the VSS Session Proxy
-        Dim loVSSProxy As ISalesSrvrProxy = SalesSrvrProxy.CreateProxy(Me.msConfigUtilAppName, msConnectionString, msUserID, _enableSalesServerDecompression)
+        Dim loVSSProxy As ISalesSrvrProxy = Nothing
         lnTicketsToOrder = 0
         lnTicketsOrdered = 0
         lnOfflineInitialSeatSold = 0
@@ -78,6 +78,7 @@ Partial Public Class Order
         End If
 
         Try
+            loVSSProxy = SalesSrvrProxy.CreateProxy(Me.msConfigUtilAppName, msConnectionString, msUserID, _enableSalesServerDecompression)
             ' Registration happens when there is neither a temporary transaction id nor an
             ' offline transaction number. In offline upload mode it always happens.
             If (msTransIdTemp = "" And mnOfflineTransNo <= 0) Or IsOfflineUpload Then
@@ -165,12 +166,14 @@ Partial Public Class Order
                 ' unordered tickets taken before the loop. Each pass adds its ticketList count
                 ' after a result of 0 or 3. Tickets held back in one pass are picked up in a
                 ' later pass only once the earlier tickets have a non-empty Status, which
-                ' MarkSeatsOrdered sets. Example: package tickets A (type P, code X), B (type
+                ' MarkSeatsOrdered sets, or were already sent in an earlier pass. Example:
+                ' package tickets A (type P, code X), B (type
                 ' P, code Y) and C (type Q). Pass 1 sends A and C and the total becomes 2.
                 ' Pass 2 sends B and the total becomes 3, ending the loop.
                 Dim LtyPackageSeat As Int32 = 0
                 Dim biocheck As Boolean = False
                 Dim PackageSeatNumberMatches As Boolean
+                Dim sentTickets As New List(Of Ticket)
                 If LoyaltyMemberData IsNot Nothing Then
                     If Not String.IsNullOrEmpty(LoyaltyMemberData.CardNumber) Then
                         lsLoyaltyCardNo = LoyaltyMemberData.CardNumber
@@ -192,7 +195,7 @@ Partial Public Class Order
                     For Each loTicket In loSession.Tickets
                         'update only on non-ordered tickets
                         biocheck = False
-                        If loTicket.Status = "" Then
+                        If loTicket.Status = "" AndAlso Not sentTickets.Contains(loTicket) Then
                             'check if the ticket is a PackageTicket
                             If loTicket.IsTicketPackage Then
                                 'check if it is not a duplicate
@@ -248,6 +251,7 @@ Partial Public Class Order
                             MarkSeatsOrdered(loSession, ticketList)
                         Case 3      '   CSSServer Allocated the Seating
                             LtyPackageSeat += ticketList.Count
+                            sentTickets.AddRange(ticketList)
                             'Reset the Replace Tickets Flag
                             ReplaceOrderedTickets = False
 
@@ -922,8 +926,8 @@ EndCancelConcessions:
         Dim loData As New DataServices(msConfigUtilAppName, msConnectionString, Me.msUserID, Me.msTransIdTemp)
 
         Try
-            ' When SeatCount is zero or less, no branch returns a value, so the function
-            ' yields False, which OrderTickets reports as sold out.
+            ' When SeatCount is zero or less, there are no seats to sell and the function
+            ' returns True.
             If SeatCount > 0 Then
                 With loData
                     If Not .EstablishConnection(lsErrorMessage) Then
@@ -954,6 +958,7 @@ EndCancelConcessions:
                     End If
                 End With
             End If
+            Return True
 
         Finally
             If Not loData Is Nothing Then
