@@ -43,7 +43,7 @@ Partial Public Class Order
     ''' -3 = General Error
     ''' -8 = No ticket updates specified</returns>
     ''' <remarks></remarks>
-    Public Function UpdateTickets(ByVal TicketUpdates As List(Of TicketUpdate), ByVal Outcome As String) As Integer
+    Public Function UpdateTickets(ByVal TicketUpdates As List(Of TicketUpdate), ByRef Outcome As String) As Integer
         Dim ssProxy As ISalesSrvrProxy = _
                 SalesSrvrProxy.CreateProxy(msConfigUtilAppName, msConnectionString, msUserID, _enableSalesServerDecompression)
         Dim lRetCode As Integer = 0
@@ -333,8 +333,7 @@ Partial Public Class Order
         Dim lRetCode As Long
         Dim udtParams As VSSParameters
         Dim sCommandPreParam As String = ""
-        Dim ssProxy As ISalesSrvrProxy = _
-                SalesSrvrProxy.CreateProxy(msConfigUtilAppName, msConnectionString, msUserID, _enableSalesServerDecompression)
+        Dim ssProxy As ISalesSrvrProxy = Nothing
 
         'Default return value for Outcome is "OK"
         Outcome = "OK"
@@ -349,6 +348,7 @@ Partial Public Class Order
         ' moData is disposed in Finally on every call, so each call has to re-establish the
         ' database connection before using it.
         Try
+            ssProxy = SalesSrvrProxy.CreateProxy(msConfigUtilAppName, msConnectionString, msUserID, _enableSalesServerDecompression)
             ' Re-establish database connection
             If EstablishDataConnection() = False Then
                 Outcome = "Error Continuing Order - Could Not Connect to DB "
@@ -461,7 +461,7 @@ Partial Public Class Order
     ''' <param name="strOutcome">result of call either OK or an error text</param>
     ''' <returns>OK variations mean go ahead and take payment from customer and pass back to server, other variations mean book unpaid or debt rejected</returns>
     ''' <remarks>This function reuses the ActionCalrevelPayment logic for external payments.</remarks>
-    Public Function ExternalPaymentStarting(ByVal strOutcome As String) As Integer
+    Public Function ExternalPaymentStarting(ByRef strOutcome As String) As Integer
         ' SplitPaymentProcess is True here, so only parameter validation and PaymentStart run,
         ' with no pay request, PaymentFinish or PaymentClosing. The literal flags go to ByRef
         ' parameters as temporary copies, so their results are discarded.
@@ -743,6 +743,7 @@ Partial Public Class Order
         'The LoyaltyMemberID must come from the PaymentData entry's PaymentExtraParams when this feature is
         'being used by a non-Digital channel.
         For Each payData In payDataCollection
+            If payData Is Nothing Then Continue For
             If payData.SaveCardToWallet Then
 
                 Dim strLoyaltyMemberId As String
