@@ -304,7 +304,7 @@ Partial Public Class Order
         Dim bHonourForceUnpaid As Boolean
         Dim bSplitPaid As Boolean
         Dim moConcession As Concession
-        Dim oSalesSrvrProxy As ISalesSrvrProxy = SalesSrvrProxy.CreateProxy(Me.msConfigUtilAppName, Me.msConnectionString, Me.msUserID, Me._enableSalesServerDecompression)
+        Dim oSalesSrvrProxy As ISalesSrvrProxy
 
         Params = Nothing
         nRet = 0
@@ -468,6 +468,7 @@ Partial Public Class Order
             Throw excpt
         End If
         'At this point, we know there is no error regarding the order.
+        oSalesSrvrProxy = SalesSrvrProxy.CreateProxy(Me.msConfigUtilAppName, Me.msConnectionString, Me.msUserID, Me._enableSalesServerDecompression)
 
         Try
 
@@ -693,6 +694,7 @@ Partial Public Class Order
             ' DEBIT.
             If PayDataCollection IsNot Nothing Then
                 For Each pdCol As PaymentData In PayDataCollection
+                    If pdCol Is Nothing Then Continue For
                     If bSplitPaid Then
                         pdCol.UseAsBookingRef = False
                     Else
@@ -713,6 +715,7 @@ Partial Public Class Order
                 ' takes it.
                 If bSplitPaid = False Then
                     For Each pdCol As PaymentData In PayDataCollection
+                        If pdCol Is Nothing Then Continue For
                         Select Case pdCol.PaymentTenderCategory
                             Case "", "DEBIT", "CREDIT"
                                 'continue
