@@ -257,8 +257,8 @@ Partial Public Class Order : Implements IDisposable
             Return mbOfflineUploadMode
         End Get
         Set(ByVal Value As Boolean)
-            mbOfflineUploadMode = True
-            msTransIdTemp = ""
+            mbOfflineUploadMode = Value
+            If Value Then msTransIdTemp = ""
         End Set
     End Property
     ReadOnly Property IsOfflineTransaction() As Boolean
@@ -386,6 +386,8 @@ Partial Public Class Order : Implements IDisposable
                 ' cinema id, so a change is refused once anything is ordered.
                 If TotalOrderCount() > 0 Then oErr = New Exception("CALREVEL: The CinemaID property cannot be altered once tickets are ordered") : Throw oErr
                 msCinemaID = Value
+                moSessions = Nothing
+                moConcessions = Nothing
             End If
         End Set
     End Property
