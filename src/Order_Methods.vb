@@ -36,7 +36,7 @@ Partial Public Class Order
                                         ByVal DataItems As String, _
                                         ByVal LoyaltySettings As String, _
                                         ByRef ReturnData As String, _
-                                        ByVal Outcome As String) As Integer
+                                        ByRef Outcome As String) As Integer
 
         'Local Variable Definition
         Dim blnAsynchRequestComplete As Boolean
@@ -196,6 +196,7 @@ Partial Public Class Order
         Dim strResponseMsg As String = ""
         Dim strResponseDesc As String = ""
         Dim strOutcome As String = ""
+        Dim objAsynchData As LoyaltyAsynchData = m_LoyaltyAsynchData
 
         'Initialise Variables to Default Values
         intLoyaltyRequestResult = -3
@@ -294,8 +295,8 @@ Partial Public Class Order
             ' here are swallowed so the write cannot end the thread before the flag is set.
             Try
                 'Writing asynch thread persistent data store
-                SyncLock m_LoyaltyAsynchData
-                    With m_LoyaltyAsynchData
+                SyncLock objAsynchData
+                    With objAsynchData
                         .ReturnData = strResponseMsg
                         .Result = intLoyaltyRequestResult
                         .Outcome = strOutcome
@@ -438,7 +439,7 @@ Partial Public Class Order
     Private Function PersistOrderExData(ByVal OrderExData As String, _
                                         ByVal ConfirmUserSelection As Boolean, _
                                         ByVal BrowserSession As String, _
-                                        ByVal Outcome As String) As Boolean
+                                        ByRef Outcome As String) As Boolean
 
         ' MemberToBeActivated defaults to empty here.
         Return PersistOrderExData(OrderExData, ConfirmUserSelection, BrowserSession, String.Empty, Outcome)
@@ -448,7 +449,7 @@ Partial Public Class Order
                                        ByVal ConfirmUserSelection As Boolean, _
                                        ByVal BrowserSession As String, _
                                        ByVal MemberToBeActivated As String, _
-                                       ByVal Outcome As String) As Boolean
+                                       ByRef Outcome As String) As Boolean
 
         ' ValidatedByPassword defaults to False here.
         Return PersistOrderExData(OrderExData, ConfirmUserSelection, BrowserSession, MemberToBeActivated, False, Outcome)
@@ -460,7 +461,7 @@ Partial Public Class Order
                                        ByVal BrowserSession As String, _
                                        ByVal MemberToBeActivated As String, _
                                        ByVal ValidatedByPassword As Boolean, _
-                                       ByVal Outcome As String) As Boolean
+                                       ByRef Outcome As String) As Boolean
 
         Dim sParams(,) As String
 
@@ -509,7 +510,7 @@ Partial Public Class Order
 
     End Function
 
-    Public Function LoyaltyMemberConfirmed(ByVal Outcome As String) As Boolean
+    Public Function LoyaltyMemberConfirmed(ByRef Outcome As String) As Boolean
         Dim sParams(,) As String
 
         Try
