@@ -566,7 +566,7 @@ Partial Public Class Order
                     InitVSSParams(VSSParams)
                     iReturnCode = Sesh.ExecVSSCmd(TempTrans, "TransCancel", VSSParams, VSReturn, Outcome)
                     If iReturnCode <> 0 Then
-                        Outcome = "Error Cancelling Temporary Conversation at Cinema.  Return: " & ReturnCode & ". Consult Sales Server Log for more Detail"
+                        Outcome = "Error Cancelling Temporary Conversation at Cinema.  Return: " & iReturnCode & ". Consult Sales Server Log for more Detail"
                         ErrorMgr(0, Outcome, "Order.RefundBooking", AppId)
                     End If
                 End If
@@ -578,9 +578,9 @@ Partial Public Class Order
     End Function
 
     ''' <summary>
-    ''' Returns False for a missing booking, unreadable history or a failed write. A database
-    ''' connection failure or an exception returns True with Outcome holding the error, so
-    ''' RefundBooking does not report -15 for those. RefundableValueInCents is an Integer, so a
+    ''' Returns False for a missing booking, unreadable history, a failed write, a database
+    ''' connection failure or an exception, with Outcome holding the error, so
+    ''' RefundBooking reports -15 for those. RefundableValueInCents is an Integer, so a
     ''' PayReturn above Integer.MaxValue throws on the call and RefundBooking returns -3.
     ''' </summary>
     Shared Function UpdateRefundBookingStatusAtCalrevelIT(ByVal iCalrevelTransNum As Integer, ByVal RefundableValueInCents As Integer, _
@@ -602,7 +602,7 @@ Partial Public Class Order
             RefundHist = New DataServices(AppId, ConnectionString)
             If Not RefundHist.EstablishConnection(Outcome) Then
                 Outcome = "Could not read existing order history. Error connecting to the database. Message - " & Outcome
-                Return True
+                Return False
             End If
 
             With RefundHist
@@ -631,7 +631,7 @@ Partial Public Class Order
 
         Catch ex As Exception
             Outcome = ex.Message.ToString
-            Return True
+            Return False
 
         Finally
             If Not RefundHist Is Nothing Then
