@@ -82,6 +82,7 @@ Public Class PrintAtHomePdfGenerator
 
             'load the XML template used for construing the PDF
             templateDirectory = LoadXmlTemplate(templateDirectory, userLanguageContext, printStream, objXmlDocument)
+            If templateDirectory Is Nothing Then Return Nothing
 
             'Loop through each individual ticket stream
             'Create a page for each set of elements read from
@@ -104,6 +105,7 @@ Public Class PrintAtHomePdfGenerator
 
                     ' The "margains" spelling is checked before "margins", so it wins when
                     ' both are set.
+                    Margain = 0
                     If Not MyNode.Attributes("margains") Is Nothing AndAlso Not String.IsNullOrEmpty(MyNode.Attributes("margains").Value) Then
                         Margain = GetSingleValue(MyNode.Attributes("margains"))
                     ElseIf Not MyNode.Attributes("margins") Is Nothing AndAlso Not String.IsNullOrEmpty(MyNode.Attributes("margins").Value) Then
@@ -194,7 +196,7 @@ Public Class PrintAtHomePdfGenerator
                     ' values are kept.
                     For Each Key In ExtraPrintDetails.Keys
                         If Not SalesHash.ContainsKey(Key) Then
-                            Value = ExtraPrintDetails.item(Key)
+                            Value = Utility.Nz(ExtraPrintDetails.item(Key), String.Empty)
                             SalesHash.Add(Key, Value)
                         End If
                     Next
@@ -230,7 +232,7 @@ Public Class PrintAtHomePdfGenerator
 
                         For Each Key In ExtraPrintDetails.Keys
                             If Not SalesHash.ContainsKey(Key) Then
-                                Value = ExtraPrintDetails.item(Key)
+                                Value = Utility.Nz(ExtraPrintDetails.item(Key), String.Empty)
                                 SalesHash.Add(Key, Value)
                             End If
                         Next
@@ -251,7 +253,7 @@ Public Class PrintAtHomePdfGenerator
 
                     For Each Key In ExtraPrintDetails.Keys
                         If Not SalesHash.ContainsKey(Key) Then
-                            Value = ExtraPrintDetails.item(Key)
+                            Value = Utility.Nz(ExtraPrintDetails.item(Key), String.Empty)
                             SalesHash.Add(Key, Value)
                         End If
                     Next
@@ -280,9 +282,9 @@ Public Class PrintAtHomePdfGenerator
 
         If Not SalesData Is Nothing Then
             For intLoop As Integer = 0 To SalesData.Length - 1
-                ' Only the text up to the second "=" is used. For example, "Note=a=b" stores
-                ' "a".
-                SalesDetails = SalesData(intLoop).Split("=")
+                ' Only the first "=" separates key and value. For example, "Note=a=b" stores
+                ' "a=b".
+                SalesDetails = SalesData(intLoop).Split(New Char() {"="c}, 2)
                 If SalesDetails.Length > 0 Then
                     Key = Utility.Nz(SalesDetails(0), String.Empty)
 
@@ -405,9 +407,9 @@ Public Class PrintAtHomePdfGenerator
                 Return Nothing
             End If
         Catch CommandException As Exception
-            ' A missing language context or an unparsable template also ends up here as
-            ' Nothing.
-            Return Nothing
+            ' A missing language context or an unparsable template is passed up to the
+            ' caller, which logs it.
+            Throw
         End Try
 
         Return _templateDirectory
@@ -745,7 +747,7 @@ Public Class PrintAtHomePdfGenerator
                 ' repeated values run together with nothing between them.
                 Delimeter = GetStringValue(TextAreaNode.Attributes("delimeter"))
 
-                If Value.IndexOf("|visDelim|") > 0 Then
+                If Value.IndexOf("|visDelim|") >= 0 Then
                     Value = Replace(Value, "|visDelim|", Delimeter)
                 End If
 
