@@ -33,7 +33,7 @@ Imports Calrevel.VSS
 
     Public Shared Function CreateProxy() As ISalesSrvrProxy
 
-        If _salesServerProxyType Is Nothing Then
+        If _salesServerProxyType Is Nothing OrElse _salesServerProxyType.Equals(GetType(SalesSrvrProxy)) Then
             Return New SalesSrvrProxy()
         Else
             Return DirectCast(Activator.CreateInstance(_salesServerProxyType), ISalesSrvrProxy)
@@ -43,7 +43,7 @@ Imports Calrevel.VSS
 
     Public Shared Function CreateProxy(ByVal AppId As String) As ISalesSrvrProxy
 
-        If _salesServerProxyType Is Nothing Then
+        If _salesServerProxyType Is Nothing OrElse _salesServerProxyType.Equals(GetType(SalesSrvrProxy)) Then
             Return New SalesSrvrProxy(AppId)
         Else
             Return DirectCast(Activator.CreateInstance(_salesServerProxyType, New Object() {AppId}), ISalesSrvrProxy)
@@ -202,9 +202,11 @@ Imports Calrevel.VSS
         If moVSS IsNot Nothing Then
             If mblnPaymentURLInUse And Not IsPaymentTransaction Then
                 msServerName = ""
+                If Marshal.IsComObject(moVSS) Then Marshal.ReleaseComObject(moVSS)
                 moVSS = Nothing
             ElseIf Not mblnPaymentURLInUse And IsPaymentTransaction Then
                 msServerName = ""
+                If Marshal.IsComObject(moVSS) Then Marshal.ReleaseComObject(moVSS)
                 moVSS = Nothing
             Else
                 Return True
