@@ -14,9 +14,9 @@ Namespace Services.Requests
             SetMemberOnPayment = False
             SplitPaymentProcess = False
             GetPrintData = False
-            ' This holds the text "False", not an empty string, so a check for an empty template
-            ' will not treat the default as unset.
-            PrintTemplate = Boolean.FalseString
+            ' This holds an empty string, so a check for an empty template
+            ' will treat the default as unset.
+            PrintTemplate = String.Empty
             LoyaltyViaSalesServer = False
             LoyaltyLocalSettings = String.Empty
             BrowserSession = String.Empty
