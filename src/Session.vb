@@ -896,7 +896,7 @@ Public Class Session
         Dim lnLoop As Integer                          '  Generic loop counter
         Dim lnReturn As Integer = 0     ' Return Code from function
         Dim lnVSSReturn As Long
-        Dim oSalesSrvr As ISalesSrvrProxy = SalesSrvrProxy.CreateProxy(msConfigUtilAppName, Me.msConnectionString, msUserId, _enableSalesServerDecompression)
+        Dim oSalesSrvr As ISalesSrvrProxy = Nothing
 
         Outcome = "OK"
 
@@ -924,6 +924,8 @@ Public Class Session
 
 
         Try
+
+            oSalesSrvr = SalesSrvrProxy.CreateProxy(msConfigUtilAppName, Me.msConnectionString, msUserId, _enableSalesServerDecompression)
 
             ' Initialised with offline False, unlike SetReservedSeatData, which passes the
             ' order's offline state.
@@ -1174,6 +1176,9 @@ Public Class Session
 
             Case 159
                 Throw New SessionSoldOutException(SessionId)
+
+            Case Is <> 0
+                Return response.ReturnCode
 
         End Select
 
