@@ -352,7 +352,7 @@ Public Class Test
                      nVSSRtn = oSSProxy.ExecVSSCmd(intCmdId, "TransNew", oVSSParams, Request, Response)
                      If nVSSRtn = 0 Then
                          Outcome = Outcome & vbNewLine & "TransNew executed correctly"
-                     ElseIf nVSSRtn > 0 Then
+                     Else
                          Outcome = Outcome & "VSS.TransNew Returned: " & nVSSRtn.ToString & " could not create transNew"
                          Invoke = nVSSRtn
                          Exit Function
