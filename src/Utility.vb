@@ -764,85 +764,88 @@ Public Module Utility
         Dim [Step] As String = ""
 
         DataAccess = New DataServices(AppId)
+        Try
 
-        ' Only steps prefixed "ExecVSSCmd\" or "CalrevelIT\" are logged. The prefix is removed
-        ' from the logged action, and any other step returns False before connecting.
-        If CodeStep.Contains("ExecVSSCmd\") Then
-            CodeStep = CodeStep.Replace("ExecVSSCmd\", "")
-            ap = "VSS"
+            ' Only steps prefixed "ExecVSSCmd\" or "CalrevelIT\" are logged. The prefix is removed
+            ' from the logged action, and any other step returns False before connecting.
+            If CodeStep.Contains("ExecVSSCmd\") Then
+                CodeStep = CodeStep.Replace("ExecVSSCmd\", "")
+                ap = "VSS"
 
-        ElseIf CodeStep.Contains("CalrevelIT\") Then
-            CodeStep = CodeStep.Replace("CalrevelIT\", "")
-            ap = "VISTAIT"
-        Else
-            Return False
-        End If
-
-        ' Only two CalrevelIT statements are logged, as steps "1" and "2". Others return True
-        ' without writing. Every VSS command is logged, with a blank step when none below matches.
-        If ap = "VISTAIT" Then
-
-            If (UCase(CodeStep) = "EXECUTE SPGETMOVIEINFO") Then
-                [Step] = "1"
-
-            ElseIf (UCase(CodeStep).Contains("SELECT DAY(")) Then
-
-                [Step] = "2"
+            ElseIf CodeStep.Contains("CalrevelIT\") Then
+                CodeStep = CodeStep.Replace("CalrevelIT\", "")
+                ap = "VISTAIT"
             Else
-                Return True
-            End If
-        Else
-
-
-            ' The first match wins, tested against the upper-cased text, so keep this order when
-            ' adding commands.
-            If (UCase(CodeStep).Contains("TRANSNEW")) Then
-                [Step] = "3"
-
-            ElseIf (UCase(CodeStep).Contains("GETSESSIONSEATDATA")) Then
-                [Step] = "3A"
-
-            ElseIf (UCase(CodeStep).Contains("TRANSCONTINUE")) Then
-                [Step] = "3B"
-
-            ElseIf (UCase(CodeStep).Contains("SETMEMBERINFO")) Then
-                [Step] = "4"
-
-            ElseIf (UCase(CodeStep).Contains("TRANSCOMPLETE")) Then
-                [Step] = "5"
-            Else : [Step] = ""
-
-
+                Return False
             End If
 
-        End If
+            ' Only two CalrevelIT statements are logged, as steps "1" and "2". Others return True
+            ' without writing. Every VSS command is logged, with a blank step when none below matches.
+            If ap = "VISTAIT" Then
+
+                If (UCase(CodeStep) = "EXECUTE SPGETMOVIEINFO") Then
+                    [Step] = "1"
+
+                ElseIf (UCase(CodeStep).Contains("SELECT DAY(")) Then
+
+                    [Step] = "2"
+                Else
+                    Return True
+                End If
+            Else
 
 
-        If Not (DataAccess.EstablishConnection(sErr)) Then
-            Return False
-        End If
+                ' The first match wins, tested against the upper-cased text, so keep this order when
+                ' adding commands.
+                If (UCase(CodeStep).Contains("TRANSNEW")) Then
+                    [Step] = "3"
+
+                ElseIf (UCase(CodeStep).Contains("GETSESSIONSEATDATA")) Then
+                    [Step] = "3A"
+
+                ElseIf (UCase(CodeStep).Contains("TRANSCONTINUE")) Then
+                    [Step] = "3B"
+
+                ElseIf (UCase(CodeStep).Contains("SETMEMBERINFO")) Then
+                    [Step] = "4"
+
+                ElseIf (UCase(CodeStep).Contains("TRANSCOMPLETE")) Then
+                    [Step] = "5"
+                Else : [Step] = ""
 
 
-        sSQLParams(0, 0) = "@ActivityLog_dtmActivityStart"
-        sSQLParams(1, 0) = StartDateTime
-        sSQLParams(0, 1) = "@ActivityLog_dtmActivityEnd"
-        sSQLParams(1, 1) = Now
-        sSQLParams(0, 2) = "@ActivityLog_strCookie"
-        sSQLParams(1, 2) = Cookie
-        sSQLParams(0, 3) = "@ActivityLog_strTransIdTemp"
-        sSQLParams(1, 3) = TransIDTemp
-        sSQLParams(0, 4) = "@ActivityLog_strType"
-        sSQLParams(1, 4) = ap
-        sSQLParams(0, 5) = "@ActivityLog_strAction"
-        sSQLParams(1, 5) = CodeStep
-        sSQLParams(0, 6) = "@ActivityLog_strError"
-        sSQLParams(1, 6) = If(ErrorOccured, "Y", "N")
-        sSQLParams(0, 7) = "@ActivityLog_strStep"
-        sSQLParams(1, 7) = [Step]
+                End If
+
+            End If
 
 
-        vReturn = DataAccess.GetScalarForLog("spLogWebClientTrace", sSQLParams, sErr)
-        DataAccess.Dispose()
+            If Not (DataAccess.EstablishConnection(sErr)) Then
+                Return False
+            End If
+
+
+            sSQLParams(0, 0) = "@ActivityLog_dtmActivityStart"
+            sSQLParams(1, 0) = StartDateTime
+            sSQLParams(0, 1) = "@ActivityLog_dtmActivityEnd"
+            sSQLParams(1, 1) = Now
+            sSQLParams(0, 2) = "@ActivityLog_strCookie"
+            sSQLParams(1, 2) = Cookie
+            sSQLParams(0, 3) = "@ActivityLog_strTransIdTemp"
+            sSQLParams(1, 3) = TransIDTemp
+            sSQLParams(0, 4) = "@ActivityLog_strType"
+            sSQLParams(1, 4) = ap
+            sSQLParams(0, 5) = "@ActivityLog_strAction"
+            sSQLParams(1, 5) = CodeStep
+            sSQLParams(0, 6) = "@ActivityLog_strError"
+            sSQLParams(1, 6) = If(ErrorOccured, "Y", "N")
+            sSQLParams(0, 7) = "@ActivityLog_strStep"
+            sSQLParams(1, 7) = [Step]
+
+
+            vReturn = DataAccess.GetScalarForLog("spLogWebClientTrace", sSQLParams, sErr)
+        Finally
+            DataAccess.Dispose()
+        End Try
 
         ' Any nonzero scalar counts as a failed write.
         If vReturn <> 0 Then Return False
@@ -1030,10 +1033,14 @@ Public Module Utility
     ''' </remarks>
     Public Function GetVssProxy(configUtilAppName As String, connectionString As String, userId As String, transIdTemp As String, cinemaId As String, clientId As String, Optional enableSalesServerDecompression As Boolean = False) As visVSSProxy.VSSProxy
         Dim db = New DataServices(configUtilAppName, connectionString, userId, transIdTemp)
-        Dim cinemaSettings = db.GetCinemaServerSettings(cinemaId)
-        ' The connection is released before the proxy is built. The proxy is built only from the
-        ' in-memory settings row.
-        db.Dispose()
+        Dim cinemaSettings As DataRow
+        Try
+            cinemaSettings = db.GetCinemaServerSettings(cinemaId)
+        Finally
+            ' The connection is released before the proxy is built. The proxy is built only from the
+            ' in-memory settings row.
+            db.Dispose()
+        End Try
 
         Return GetSalesServerProxy(cinemaSettings, clientId, transIdTemp, enableSalesServerDecompression)
 
