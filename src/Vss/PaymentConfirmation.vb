@@ -133,7 +133,7 @@ Public Class PaymentConfirmation
         End If
 
         If PaymentExtraParams.ContainsKey("CARD_TOKEN") Then
-            PaymentOkPaymentData.AppendFormat("CARD_TOKEN|{0}|", PayData.PaymentExtraParams("CARD_TOKEN"))
+            PaymentOkPaymentData.AppendFormat("CARD_TOKEN|{0}|", PaymentExtraParams("CARD_TOKEN"))
         End If
 
         Return PaymentOkPaymentData.ToString()
