@@ -685,12 +685,10 @@ Partial Public NotInheritable Class DataServices
     'The dataset is returned if the operation is successful, otherwise a null value 
     'returned and the failure message is output in the Outcome variable.
     '
-    Public Function GetOrderConfirmationTicketListByHID(ByVal OrderHistoryID As String, ByVal Outcome As String) As DataSet
+    Public Function GetOrderConfirmationTicketListByHID(ByVal OrderHistoryID As String, ByRef Outcome As String) As DataSet
 
         Dim ConnectionString As String = ""
         Dim Parms(1, 0) As String
-        ' Outcome is taken ByVal in this method, so none of the messages written to it reach the
-        ' caller. A Nothing result is the only failure signal the caller gets.
         Outcome = OUT_OK
 
         Try
@@ -764,11 +762,9 @@ Partial Public NotInheritable Class DataServices
     'The dataset is returned if the operation is successful, otherwise a null value 
     'returned and the failure message is output in the Outcome variable.
     '
-    Public Function GetOrderConfirmationSeatDataByHID(ByVal OrderHistoryID As String, ByVal Outcome As String) As DataSet
+    Public Function GetOrderConfirmationSeatDataByHID(ByVal OrderHistoryID As String, ByRef Outcome As String) As DataSet
         Dim ConnectionString As String = ""
         Dim Parms(1, 0) As String
-        ' Outcome is ByVal here as well, so only a Nothing result tells the caller that the call
-        ' failed.
         Outcome = OUT_OK
 
         Try
@@ -787,8 +783,7 @@ Partial Public NotInheritable Class DataServices
             Parms(1, 0) = OrderHistoryID
             Return GetDataSet("spGetOrderConfirmationSeatDataByHID", Parms, Outcome)
         Catch ex As Exception
-            ' This Catch leaves Outcome as OUT_OK, which the ByVal parameter would not pass back
-            ' anyway.
+            ' Outcome is not set in this Catch, so after an exception it can still read OUT_OK.
             Utility.ErrorMgr(0, ex.Message, "DataServices.GetOrderConfirmationSeatDataByHID", msConfigUtilAppName)
             Return Nothing
         Finally
@@ -801,11 +796,9 @@ Partial Public NotInheritable Class DataServices
     'order was paid for.
     'The dataset is returned if the operation is successful, otherwise a null value will be
     'returned and the failure message is output in the Outcome variable.
-    Public Function GetOrderConfirmationPaymentDataByHID(ByVal OrderHistoryID As String, ByVal Outcome As String) As DataSet
+    Public Function GetOrderConfirmationPaymentDataByHID(ByVal OrderHistoryID As String, ByRef Outcome As String) As DataSet
         Dim ConnectionString As String = ""
         Dim Parms(1, 0) As String
-        ' Outcome is ByVal here as well, so only a Nothing result tells the caller that the call
-        ' failed.
         Outcome = OUT_OK
 
         Try
@@ -824,8 +817,7 @@ Partial Public NotInheritable Class DataServices
             Parms(1, 0) = OrderHistoryID
             Return GetDataSet("spGetOrderConfirmationPaymentDataByHID", Parms, Outcome)
         Catch ex As Exception
-            ' This Catch leaves Outcome as OUT_OK, which the ByVal parameter would not pass back
-            ' anyway.
+            ' Outcome is not set in this Catch, so after an exception it can still read OUT_OK.
             Utility.ErrorMgr(0, ex.Message, "DataServices.GetOrderConfirmationPaymentDataByHID", msConfigUtilAppName)
             Return Nothing
         Finally
