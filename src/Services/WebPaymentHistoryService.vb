@@ -83,8 +83,8 @@ Public Class WebPaymentHistoryService
         Dim returnLogData As String
         Dim enumerateExtraParams As IDictionaryEnumerator
         ' The record is a leading separator followed by KEY|VALUE| pairs, for example
-        ' "|AMOUNT|1250|CLIENT_ID|...". Values must not contain the separator, or the key/value
-        ' pairing shifts.
+        ' "|AMOUNT|1250|CLIENT_ID|...". A separator in an extra param's value is written as a
+        ' space, so the key/value pairing cannot shift.
         Const ITEM_SEPARATOR As String = "|"
 
         ' Initialise variables
@@ -120,7 +120,7 @@ Public Class WebPaymentHistoryService
                 Continue While
             End If
             ' Hashtable order is not defined, so the extra pairs appear in no fixed order.
-            returnLogData = returnLogData & (enumerateExtraParams.Key & ITEM_SEPARATOR & enumerateExtraParams.Value & ITEM_SEPARATOR)
+            returnLogData = returnLogData & (enumerateExtraParams.Key & ITEM_SEPARATOR & Replace(enumerateExtraParams.Value & "", ITEM_SEPARATOR, " ") & ITEM_SEPARATOR)
         End While
 
         Return returnLogData

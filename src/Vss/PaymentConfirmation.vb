@@ -69,7 +69,7 @@ Public Class PaymentConfirmation
         End If
         ' Payment card no
         ' Payment card name(owner)
-        PaymentOkPaymentData.Append("CARDNUMBER|" & CardNumber & "|" & "CARDTYPE|" & CardType & "|" & "CARDNAME|" & IIf(PayData.NameOnCard = "", BookingName, PayData.NameOnCard) & "|")
+        PaymentOkPaymentData.Append("CARDNUMBER|" & CardNumber & "|" & "CARDTYPE|" & CardType & "|" & "CARDNAME|" & Replace(IIf(PayData.NameOnCard = "", BookingName, PayData.NameOnCard) & "", "|", " ") & "|")
 
         ' Expiry is sent when either part is present, so a blank year still gives a value such as
         ' "/05".
@@ -91,7 +91,7 @@ Public Class PaymentConfirmation
             PaymentOkPaymentData.Append("CARDEXPIRY|" & formattedExpiryDate & "|")
         End If
         ' CUSTPHONE is always sent, even when empty.
-        PaymentOkPaymentData.Append("CUSTPHONE|" & CustomerPhone & "|")
+        PaymentOkPaymentData.Append("CUSTPHONE|" & Replace(CustomerPhone & "", "|", " ") & "|")
 
         If PayData.UseAsBookingRef Then PaymentOkPaymentData.Append("BOOKINGREF|Y|") Else PaymentOkPaymentData.Append("BOOKINGREF|N|")
 
@@ -107,13 +107,13 @@ Public Class PaymentConfirmation
             PaymentOkPaymentData.AppendFormat("CUSTOMERTAXNUMBER|{0}|", PayData.CustomerTaxNumber)
         End If
         If Not String.IsNullOrEmpty(CustomerEmail) Then
-            PaymentOkPaymentData.AppendFormat("EMAIL|{0}|", CustomerEmail)
+            PaymentOkPaymentData.AppendFormat("EMAIL|{0}|", Replace(CustomerEmail, "|", " "))
         End If
         If Not String.IsNullOrWhiteSpace(PickupComments) Then ' Send this to the sales server if not blank - for possible logging
-            PaymentOkPaymentData.AppendFormat("BOOKINGCOMMENTS|{0}|", PickupComments)
+            PaymentOkPaymentData.AppendFormat("BOOKINGCOMMENTS|{0}|", Replace(PickupComments, "|", " "))
         End If
         If Not String.IsNullOrWhiteSpace(CustomerPickupName) Then
-            PaymentOkPaymentData.AppendFormat("BOOKINGPICKUPNAME|{0}|", CustomerPickupName)
+            PaymentOkPaymentData.AppendFormat("BOOKINGPICKUPNAME|{0}|", Replace(CustomerPickupName, "|", " "))
         End If
 
         If Not String.IsNullOrWhiteSpace(userLanguageTag) Then
