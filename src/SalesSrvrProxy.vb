@@ -301,7 +301,7 @@ Imports Calrevel.VSS
                     'Catch if these data fields don't exist
                 End Try
 
-                If UCase(CType(oDS.Tables(0).Rows(0)("Cinema_strAllowLoyalty"), String)) = "Y" Then
+                If UCase(Convert.ToString(oDS.Tables(0).Rows(0)("Cinema_strAllowLoyalty"))) = "Y" Then
                     mbCinemaAllowsLoyalty = True
                 Else
                     mbCinemaAllowsLoyalty = False
@@ -313,7 +313,7 @@ Imports Calrevel.VSS
                 ' the value contains "||". If the column is absent, the flag keeps its previous
                 ' value.
                 If oDS.Tables(0).Columns.Contains("Cinema_strAllowOnlineVoucherValidation") Then
-                    sCheck = CType(oDS.Tables(0).Rows(0)("Cinema_strAllowOnlineVoucherValidation"), String)
+                    sCheck = Convert.ToString(oDS.Tables(0).Rows(0)("Cinema_strAllowOnlineVoucherValidation"))
                     If UCase(sCheck) = "Y" Then
                         mbCinemaAllowsVoucherValidation = True
                     ElseIf UCase(sCheck).IndexOf("|" & UCase(msClientClass) & "|") >= 0 Then
@@ -324,7 +324,7 @@ Imports Calrevel.VSS
                 End If
 
                 If oDS.Tables(0).Columns.Contains("Cinema_strAllowOnlineVoucherRedemption") Then
-                    sCheck = CType(oDS.Tables(0).Rows(0)("Cinema_strAllowOnlineVoucherRedemption"), String)
+                    sCheck = Convert.ToString(oDS.Tables(0).Rows(0)("Cinema_strAllowOnlineVoucherRedemption"))
                     If UCase(sCheck) = "Y" Then
                         mbCinemaAllowsVoucherRedemption = True
                     ElseIf UCase(sCheck).IndexOf("|" & UCase(msClientClass) & "|") >= 0 Then
@@ -335,7 +335,7 @@ Imports Calrevel.VSS
                 End If
 
                 If oDS.Tables(0).Columns.Contains("Cinema_strAllowPaymentVoid") Then
-                    sCheck = CType(oDS.Tables(0).Rows(0)("Cinema_strAllowPaymentVoid"), String)
+                    sCheck = Convert.ToString(oDS.Tables(0).Rows(0)("Cinema_strAllowPaymentVoid"))
                     If UCase(sCheck) = "Y" Then
                         mbCinemaAllowsPaymentVoid = True
                     ElseIf UCase(sCheck).IndexOf("|" + UCase(msClientClass) + "|") >= 0 Then
