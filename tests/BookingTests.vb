@@ -172,7 +172,8 @@ Public Class BookingTests
             Assert.True(data.EstablishConnection(outcome))
             Dim token = Guid.NewGuid().ToString("N")
             Assert.True(New CardWalletClient(data).AddCard(order.LoyaltyMemberData.MemberID, UidStorageType.LoyaltyUserId, Card, "20301231", token))
-
+            ' The payment page reads the order's gateway data before it lists the cards.
+            order.GetWebPaymentData(order.UserId, outcome)
             Dim saved = order.GetCardWallet().Single(Function(c) New CardWalletClient(data).GetCardToken(c.AccessToken).CardPaymentToken = token)
             Assert.Equal("............1111", saved.MaskedCardNumber)
             Assert.Equal(New Date(2030, 12, 31), saved.CardExpiryDate)
@@ -286,6 +287,12 @@ Public Class BookingTests
         Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(bytes, 0, 4))
         ' A stream without tickets gives no document.
         Assert.Null(generator.CreatePdf(siteRoot, New Calrevel.Web.Language.UserLanguageContext(), New PrintStream With {.Data = "", .IsTicketStream = True}))
+        ' A value keeps every "=" after the first, and a field that comes again after an empty one
+        ' shows its value alone.
+        pdf = generator.CreatePdf(siteRoot, New Calrevel.Web.Language.UserLanguageContext(),
+                                  New PrintStream With {.Data = "~Barcode=QUJD==~SeatLabel=~SeatLabel=A1~", .IsTicketStream = True, .CinemaId = CinemaId})
+        Assert.Equal("QUJD==", pdf.Pages(0).Elements.OfType(Of ceTe.DynamicPDF.PageElements.BarCoding.QrCode)().Single().Value)
+        Assert.Contains(pdf.Pages(0).Elements.OfType(Of ceTe.DynamicPDF.PageElements.TextArea)(), Function(t) t.Text = "A1")
     End Sub
 
     ' ---------------------------------------------------------------- job 18

@@ -145,6 +145,13 @@ Public Class LoyaltyTests
             Dim points As Double
             Assert.Equal(0, order.LoyaltyMbrGetUpdatedPoints(ViaSalesServer, "", points))
             Assert.Equal(500.0, points)
+            ' A hold that the loyalty desk never made can be neither voided nor completed.
+            builder = New MsgBuilder()
+            builder.BuildVoidRecognition(member.MemberID, "NO-SUCH-HOLD")
+            Assert.NotEqual(0, order.VoidLoyaltyRecognition(builder, loyaltyReturn, ViaSalesServer, "", outcome))
+            builder = New MsgBuilder()
+            builder.BuildCompleteTransaction(member.MemberID, "NO-SUCH-HOLD")
+            Assert.NotEqual(0, order.CompleteLoyaltyTransaction(builder, loyaltyReturn, ViaSalesServer, "", outcome))
         End Using
     End Sub
 

@@ -44,6 +44,23 @@ Public Class OfflineTests
     End Sub
 
     <Fact>
+    Public Sub PaidOrderThatTheCinemaDoesNotCompleteIsLeftForTheNextRun()
+        Dim userId As String = "unmoved-" & Guid.NewGuid().ToString("N")
+        Try
+            ' A paid order still to be moved, whose transaction the cinema no longer knows.
+            Sql("INSERT INTO tblOrderHistory (OrderH_strUserId, OrderH_dtmInitiated, OrderH_strCinemaId, OrderH_strTransIdTemp, OrderH_strPaid, OrderH_strPaymentAuthorised, OrderH_strOrderMoved) " &
+                "VALUES (@p0, @p1, @p2, 'NOSUCHTXN', 'Y', 'Y', 'N')", userId, Now, CinemaId)
+            Dim task As New OfflineTask()
+            task.Properties("Cmd") = "ProcessOfflineSales"
+            task.Properties("CinemaId") = CinemaId
+            Assert.False(task.Execute())
+            Assert.Equal("N", CStr(Sql("SELECT OrderH_strOfflineProcessed FROM tblOrderHistory WHERE OrderH_strUserId = @p0", userId)))
+        Finally
+            Sql("DELETE FROM tblOrderHistory WHERE OrderH_strUserId = @p0", userId)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub UnknownCommandFails()
         Dim task As New OfflineTask()
         task.Properties("Cmd") = "Reboot"

@@ -11,6 +11,12 @@ Public Class OrderTests
         Dim userId As String
         Using order = NewOrder()
             userId = order.UserId
+            ' Another cinema chosen before anything is ordered is the one that the collections take.
+            Assert.Equal(CinemaId, order.Sessions.CinemaId)
+            order.CinemaID = "0009"
+            Assert.Equal("0009", order.Sessions.CinemaId)
+            Assert.Equal("0009", order.Concessions.CinemaId)
+            order.CinemaID = CinemaId
             Dim session = order.Sessions.Add(SessionId)
             Assert.NotNull(session)
             Assert.True(session.Tickets.Add(AdultTicket, 2, AdultPriceCents))

@@ -163,6 +163,8 @@ Public Class PurchaseTests
             Dim methods = order.GetDeliveryMethods(CinemaId, AppId, ConnectionString, outcome).Tables(0).Rows.Cast(Of DataRow)()
             Dim post = methods.First(Function(r) CStr(r("DelMethod_strCode")) = "POST")
             Assert.True(order.Concessions.Add(SoftDrink, 2))
+            ' An item that the cinema does not sell is not added at no price.
+            Assert.False(order.Concessions.Add("9999", 1))
             order.SetDeliveryMethod("POST", CLng(post("DelMethod_intFreightInCents")))
             Assert.Equal(0, order.OrderConcessions(False, outcome))
             Assert.Equal(AdultPriceCents + 2 * SoftDrinkCents + 500, OrderValue(order))
