@@ -595,7 +595,7 @@ CREATE TABLE tblOrderInventoryPrintHistory (
     KEY ixOrderIPH_H (OrderH_intID)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- Order confirmations sent (DataServices.10.vb UpdateOrderConfirmationTracking).
+-- Order confirmations sent (DataServices.TransactionQueries.vb UpdateOrderConfirmationTracking).
 DROP TABLE IF EXISTS tblOrderConfirmTracking;
 CREATE TABLE tblOrderConfirmTracking (
     OCTrack_intID                       INT           NOT NULL AUTO_INCREMENT,
@@ -686,7 +686,7 @@ CREATE TABLE tblOrderCancelling (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- ---------------------------------------------------------------------------------------------
--- Saved cards (DataServices.10.vb, CardWalletClient.vb).
+-- Saved cards (DataServices.TransactionQueries.vb, CardWalletClient.vb).
 -- ---------------------------------------------------------------------------------------------
 DROP TABLE IF EXISTS tblCardWallet;
 CREATE TABLE tblCardWallet (

@@ -161,7 +161,7 @@ CREATE TABLE tblEvent (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- One row per showtime.  Session_strID is the text form of Session_intID (given SQL in
--- Order.6.vb updates Session_decSeats_Available by Cinema_strID and Session_strID).
+-- Order.ActionCalrevelPayment.vb updates Session_decSeats_Available by Cinema_strID and Session_strID).
 -- Session_strSalesChannels: NULL = sold to every client class, else a list like '|WWW|KIOSK|'.
 DROP TABLE IF EXISTS tblSessions;
 CREATE TABLE tblSessions (
@@ -511,7 +511,7 @@ CREATE TABLE tblClient (
     Client_dtmModified         DATETIME     NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- Site-wide settings by name (given SQL in DataServices.7.vb / DataServices.11.vb).
+-- Site-wide settings by name (given SQL in DataServices.ConstructorsAndClients.vb / DataServices.LoyaltyQueries.vb).
 DROP TABLE IF EXISTS tblConfigure;
 CREATE TABLE tblConfigure (
     Configure_strName          VARCHAR(100) NOT NULL PRIMARY KEY,

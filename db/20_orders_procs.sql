@@ -36,8 +36,8 @@ END$$
 -- Job 1: load and save a user's working order
 -- =============================================================================================
 
--- Order header of a user (Order.2.vb LoadOrder, Order.12.vb MoveOrderForCancelling,
--- DataServices.11.vb GetCurrentSessionIdForInProgressOrder).
+-- Order header of a user (Order.LoadFromDatabase.vb LoadOrder, Order.Cancellation.vb MoveOrderForCancelling,
+-- DataServices.LoyaltyQueries.vb GetCurrentSessionIdForInProgressOrder).
 DROP PROCEDURE IF EXISTS spGetOrder$$
 CREATE PROCEDURE spGetOrder(IN UserId VARCHAR(64))
 BEGIN
@@ -84,7 +84,7 @@ BEGIN
     SELECT d.* FROM tblOrderDelivery d WHERE d.Order_strUserId = UserId ORDER BY d.OrderD_intDeliveryId;
 END$$
 
--- Saves the order header (Order.4.vb UpdateHeaderDbRecord); the caller needs rows affected >= 1.
+-- Saves the order header (Order.SeatSelection.vb UpdateHeaderDbRecord); the caller needs rows affected >= 1.
 DROP PROCEDURE IF EXISTS spSaveOrder$$
 CREATE PROCEDURE spSaveOrder(
     IN UserId                             VARCHAR(64),
@@ -167,7 +167,7 @@ BEGIN
     WHERE o.Order_strUserId = UserId;
 END$$
 
--- Saves one ticket line (Order.3.vb PersistOrder): updates the line OrderT_intTicketId of this user
+-- Saves one ticket line (Order.Persistence.vb PersistOrder): updates the line OrderT_intTicketId of this user
 -- or adds a new one; returns the line's id (the caller treats < 1 as failure).
 DROP PROCEDURE IF EXISTS spSaveOrderDetail$$
 CREATE PROCEDURE spSaveOrderDetail(
@@ -503,7 +503,7 @@ BEGIN
     DELETE t FROM tblOrderTicket t WHERE t.Order_strUserId = UserId AND t.OrderT_intSessionId = SessionId;
 END$$
 
--- Resets the last updated time of the user's order and returns it (Order.6.vb TransContinue).
+-- Resets the last updated time of the user's order and returns it (Order.ActionCalrevelPayment.vb TransContinue).
 DROP PROCEDURE IF EXISTS spTransContinue$$
 CREATE PROCEDURE spTransContinue(IN UserId VARCHAR(64))
 BEGIN
@@ -572,7 +572,7 @@ END$$
 -- Jobs 4-8: seats of sessions (online and offline), order history on payment
 -- =============================================================================================
 
--- Sets a session's seats available to the value the Sales Server reported (Order.6.vb).
+-- Sets a session's seats available to the value the Sales Server reported (Order.ActionCalrevelPayment.vb).
 DROP PROCEDURE IF EXISTS spUpdateSeatsAvailable$$
 CREATE PROCEDURE spUpdateSeatsAvailable(IN Cinema_strID VARCHAR(10), IN Session_intID INT, IN SeatsAvailable INT)
 BEGIN
@@ -650,7 +650,7 @@ BEGIN
     SET RETURN_VALUE = 0;
 END$$
 
--- Writes the paid (or booked) order into the history (Order.13.vb PersistSale): header, ticket,
+-- Writes the paid (or booked) order into the history (Order.BookingEdit.vb PersistSale): header, ticket,
 -- inventory (with package children), delivery and payment lines. @ReturnID gets the history id.
 -- An order reloaded from a history row (spReloadOrder) rewrites that row instead of adding one.
 -- The working order stays in place for the confirmation steps.
@@ -875,7 +875,7 @@ BEGIN
     WHERE o.Order_strUserId = UserId;
 END$$
 
--- Sets the payment flags (and an error text) of a history row (Order.12.vb, OfflineTask.vb).
+-- Sets the payment flags (and an error text) of a history row (Order.Cancellation.vb, OfflineTask.vb).
 DROP PROCEDURE IF EXISTS spSetPaymentStatusHistory$$
 CREATE PROCEDURE spSetPaymentStatusHistory(IN OrderH_intID INT, IN Order_strPaymentStarting VARCHAR(1),
     IN Order_strPaymentAuthorised VARCHAR(1), IN Order_strOrderMoved VARCHAR(1),
@@ -1299,7 +1299,7 @@ END$$
 -- refund history, loyalty points discounts
 -- =============================================================================================
 
--- Rebuilds a user's working order from a history row (Order.13.vb RehydrateOrderFromHistory): the
+-- Rebuilds a user's working order from a history row (Order.BookingEdit.vb RehydrateOrderFromHistory): the
 -- user's current order is replaced; the order remembers the history row it came from.
 DROP PROCEDURE IF EXISTS spReloadOrder$$
 CREATE PROCEDURE spReloadOrder(IN OrderHistoryID INT, IN UserID VARCHAR(64), IN IsOfflineUpload INT)
@@ -1460,7 +1460,7 @@ BEGIN
     WHERE c.Cinema_strID = Cinema_strID;
 END$$
 
--- Queues an order whose cinema transaction is to be cancelled (Order.12.vb MoveOrderForCancelling,
+-- Queues an order whose cinema transaction is to be cancelled (Order.Cancellation.vb MoveOrderForCancelling,
 -- called as text with positional values; the time comes as 'MM/dd/yyyy HH:mm:ss').
 DROP PROCEDURE IF EXISTS spMoveOrderForCancelling$$
 CREATE PROCEDURE spMoveOrderForCancelling(IN CinemaId VARCHAR(10), IN TransIdTemp VARCHAR(64),
@@ -1554,7 +1554,7 @@ BEGIN
     SET RETURN_VALUE = LAST_INSERT_ID();
 END$$
 
--- Ticket discounts of a report code that apply to a session's price group (Order.20.vb loyalty
+-- Ticket discounts of a report code that apply to a session's price group (Order.LoyaltyPointsDiscount.vb loyalty
 -- points discounts); DiscTicket_strLoyaltyOnly filters when given.
 DROP PROCEDURE IF EXISTS spGetTicketDiscounts$$
 CREATE PROCEDURE spGetTicketDiscounts(IN Cinema_strID VARCHAR(10), IN Session_strID VARCHAR(10),
@@ -1571,7 +1571,7 @@ BEGIN
     ORDER BY d.TType_strCode;
 END$$
 
--- Concession discounts of a discount code (Order.20.vb loyalty points discounts).
+-- Concession discounts of a discount code (Order.LoyaltyPointsDiscount.vb loyalty points discounts).
 DROP PROCEDURE IF EXISTS spGetConcessionDiscounts$$
 CREATE PROCEDURE spGetConcessionDiscounts(IN Cinema_strID VARCHAR(10), IN DiscountT_strCode VARCHAR(20),
     IN DiscountT_strLoyaltyOnly VARCHAR(1))

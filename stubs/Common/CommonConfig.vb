@@ -1,11 +1,11 @@
 ' Stands in for the maker's common library Calrevel.Common (the classes Calrevel.Common.Config and
 ' Calrevel.Common.Utility), which no registry serves. Only what src/ calls is here, written from
 ' its callers:
-'   Config.Invoke({"ReadConfig", appName})   DataServices.6.vb GetCnn: the app's connection record
+'   Config.Invoke({"ReadConfig", appName})   DataServices.LookupsAndConnection.vb GetCnn: the app's connection record
 '   Config.GetIniSetting(app, section, key, default)   Utility.GetSetting, OfflineTask.InitSettings
 '   Config.LogMessage(app, message[, messages])        Logger, Utility.ErrorMgr/trace, OfflineTask
 '   Config.LogTraceMessage(app, member, stage, text)   Logger.LogTrace
-'   Config.GetCalrevelRootPath()                       Order.10.vb (print templates)
+'   Config.GetCalrevelRootPath()                       Order.OfflinePrint.vb (print templates)
 '   Utility.CNull(value, valueIfNull)                  Concessions.vb
 '
 ' Where things live: the folder named by the environment setting CALREVEL_ROOT, else the running

@@ -1,5 +1,5 @@
 ' Stands in for the maker's payments library Calrevel.Payments.OrderList, which no registry serves.
-' Written from its caller, Order.24.vb SerializeOrderDetails/GetConcessionItem (lines 215-326): an
+' Written from its caller, Order.LoyaltyCards.vb SerializeOrderDetails/GetConcessionItem (lines 215-326): an
 ' OrderList of OrderLines, each with a LineType (Ticket or Concession) and named Properties; Add
 ' puts a line under a key (the line number); Serialize turns the list plus the caller's extra
 ' order details into text for the payment page.

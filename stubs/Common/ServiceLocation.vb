@@ -1,7 +1,7 @@
 ' Stands in for the maker's Calrevel.ServiceLocation library, which no registry serves. Written
-' from its callers: ServiceLocator.Current.Get(Of T)() (Order.9.vb:39-41, Orders.vb:499,
-' Session.vb:2374, Loggers/DiagnosticLogger.vb:20, Order.25.vb:641) and ServiceLocator.IsSet
-' (Order.25.vb:640).
+' from its callers: ServiceLocator.Current.Get(Of T)() (Order.PaymentFinish.vb:39-41, Orders.vb:499,
+' Session.vb:2374, Loggers/DiagnosticLogger.vb:20, Order.BookingSearch.vb:641) and ServiceLocator.IsSet
+' (Order.BookingSearch.vb:640).
 '
 ' The web site (the example, the tests) registers its services once at start, e.g.
 '   ServiceLocator.Current.Register(Of Calrevel.Web.ILogger)(New Logger("CalrevelWebClient"))

@@ -1,6 +1,6 @@
 ' Stands in for the maker's web library Calrevel.Web (its caching part, Calrevel.Web.Caching),
-' which no registry serves. Written from its caller: DataServices.7.vb:38 makes a
-' MemoryCache(Of DataSet) per DataServices, and DataServices.5.vb:692 reads it with
+' which no registry serves. Written from its caller: DataServices.ConstructorsAndClients.vb:38 makes a
+' MemoryCache(Of DataSet) per DataServices, and DataServices.ShowtimesAndConcessions.vb:692 reads it with
 ' Get(key, loader, timeToLive).
 Imports System.Collections.Concurrent
 

@@ -1,6 +1,6 @@
 ' Stands in for the maker's web library Calrevel.Web (its logging interface), which no registry
 ' serves. Written from its callers: src/Logger.vb implements it; Loggers/DiagnosticLogger.vb,
-' Order.25.vb, PrintAtHomePdfGenerator.vb and Refunds/MaskedMaskedCardVerification.vb call it.
+' Order.BookingSearch.vb, PrintAtHomePdfGenerator.vb and Refunds/MaskedMaskedCardVerification.vb call it.
 ' The web site registers an implementation (normally the project's own Logger) with
 ' Calrevel.ServiceLocation.ServiceLocator.Current.Register(Of Calrevel.Web.ILogger)(...).
 Namespace Calrevel.Web

@@ -1,7 +1,8 @@
 ' Stand-in for the maker's loyalty interpreter library (namespace Calrevel.Loyalty.Interpreter):
 ' the member and its recognitions (ticket types, concessions, discounts, advance booking),
 ' balances, messages, transactions, search details, reference data and the list filters.
-' Written from src/'s callers (Order.18-25, Order_Methods, DataServices.4/5/11, Tickets, Session).
+' Written from src/'s callers (Order's loyalty, booking and wallet pieces, Order_Methods,
+' DataServices.TicketTypes/ShowtimesAndConcessions/LoyaltyQueries, Tickets, Session).
 ' Members that src only reads are plain properties; the Get*ForMember queries filter for real.
 ' The XML form of these objects is in LoyaltyXml.vb (shared with the Sales Server's loyalty desk).
 Imports System.Globalization

@@ -1,6 +1,6 @@
 ' Stand-in for the maker's loyalty interpreter library: MsgReader, which reads the loyalty
 ' system's answers (format in LoyaltyXml.vb) into LoyaltyMember and the other classes, written
-' from src/'s callers (Order.18/19/21/22/24/25). Every reader sets the answer's code (0 = OK,
+' from src/'s callers (Order.LoyaltyMemberSearch/LoyaltyMembers/LoyaltyTransactions/TempDataStorage/LoyaltyCards/BookingSearch). Every reader sets the answer's code (0 = OK,
 ' -1 = no readable answer) and its description; the two text outputs are the response message
 ' and the error description (both the answer's Description).
 Imports Calrevel.Stubs.Loyalty

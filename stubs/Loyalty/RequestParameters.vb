@@ -1,6 +1,6 @@
 ' Stand-in for the maker's loyalty interpreter library, its request parameter classes
 ' (namespace Calrevel.Loyalty.Interpreter.RequestParameters), written from src/'s callers
-' (Order.18.vb:772, Order.19.vb:185-232, Order.21.vb:172, Order.25.vb:579).
+' (Order.LoyaltyMemberSearch.vb:772, Order.LoyaltyMembers.vb:185-232, Order.LoyaltyTransactions.vb:172, Order.BookingSearch.vb:579).
 
 Namespace Calrevel.Loyalty.Interpreter.RequestParameters
 

@@ -1,6 +1,6 @@
 ' Stand-in for the receipt printer's COM library "madPrinting" (PrintMultiLine and PrintOutput,
-' made by Order.InitMadPrint, Order.12.vb:15-55, and driven by Order.OfflineCreatePrintStream,
-' Order.10.vb:36-320). A device: a plain stand-in that merges the fields it is given into the
+' made by Order.InitMadPrint, Order.Cancellation.vb:15-55, and driven by Order.OfflineCreatePrintStream,
+' Order.OfflinePrint.vb:36-320). A device: a plain stand-in that merges the fields it is given into the
 ' template's text and appends each merged print to a file, printer.log, under
 ' $CALREVEL_ROOT/Logs (else the temp folder).
 '

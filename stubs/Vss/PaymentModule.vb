@@ -1,5 +1,5 @@
 ' Stand-in for the local payment module, COM "CalrevelPayment.PMAppInterfaceV2" (made with
-' CreateObject at Order.16.vb:226, Order.17.vb:242 and WebPaymentHistoryService.vb:44; called
+' CreateObject at Order.PaymentComponent.vb:226, Order.PostChargeVoid.vb:242 and WebPaymentHistoryService.vb:44; called
 ' as Request(requestType, source, params, ByRef returnString) As Boolean). A payment device and
 ' host: it hands each request to the Sales Server stand-in through stubs/SalesServerChannel.vb
 ' as the PaymentRequest command, so the same rules (Luhn check, expiry, gift-card balances,

@@ -1,7 +1,7 @@
 ' Stand-in for the maker's typed Sales Server client library (namespace visVSSProxy): VSSProxy,
 ' IVSSClient / VSSClient, IVssUnsupportedMethodChecker, the shared Cache, Utilities.YOrN, the
 ' booking and payment-total types and the typed responses. Only the members that src/ calls
-' (Utility.vb:900-1010, Session.vb:1040-1270, Order.4/5/7/9/12/16/17/25, Services/*.vb,
+' (Utility.vb:900-1010, Session.vb:1040-1270, Order.SeatSelection/BookSessions/PaymentStart/PaymentFinish/Cancellation/PaymentComponent/PostChargeVoid/BookingSearch, Services/*.vb,
 ' Vss/*.vb, LogWebPaymentResponse.vb), written from the callers.
 '
 ' How the typed calls travel: each is one command of its own, named "Typed.<Method>", sent by

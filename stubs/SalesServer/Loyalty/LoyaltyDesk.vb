@@ -9,7 +9,7 @@
 ' request type and Param5 the data items repeat parts of it; Handle(Param1, Param4, Param5, ..)
 ' takes all three). Handle returns 0 when it answered (the loyalty code is inside the answer), 1
 ' when the text is no loyalty request. The Sales Server replies with the data fields
-' [0, returnData], i.e. "|clientid|h1|h2|h3|h4|0|<LoyaltyResponse ...>|": src/Order.19.vb reads the
+' [0, returnData], i.e. "|clientid|h1|h2|h3|h4|0|<LoyaltyResponse ...>|": src/Order.LoyaltyMembers.vb reads the
 ' answer from the second data field. returnData holds no "|".
 '
 ' Loyalty codes in the answer: 0 OK, 1 nothing found, 2 member not found, 3 wrong password,
