@@ -488,15 +488,15 @@ Partial Public NotInheritable Class DataServices
             ByVal ErrSource As String, ByVal ErrLogAppID As String)
 
         Dim sErrLogAppID As String = GetSetting("WebClientAppID", IniSections.GENERAL, "CalrevelWebClient")
-        Dim LogToFile As Boolean
+        Dim SkipPhysicalLog As Boolean
 
         ' Nothing is logged unless this setting is exactly "Y"; the test is case sensitive.
         If GetSetting("EnableClientErrorLog", IniSections.LOGGING, "N") = "Y" Then
             ' From here on ErrLogAppID always equals the configured WebClientAppID, or
             ' "CalrevelWebClient" when that setting is missing.
             If ErrLogAppID <> sErrLogAppID Then ErrLogAppID = sErrLogAppID
-            If GetSetting("WriteClientLogToFile", IniSections.LOGGING, "N") = "Y" Then LogToFile = False Else LogToFile = True
-            ErrorMgr(ErrNumber, ErrMsg, ErrSource, ErrLogAppID, LogToFile)
+            If GetSetting("WriteClientLogToFile", IniSections.LOGGING, "N") = "Y" Then SkipPhysicalLog = False Else SkipPhysicalLog = True
+            ErrorMgr(ErrNumber, ErrMsg, ErrSource, ErrLogAppID, SkipPhysicalLog)
         End If
 
     End Sub
