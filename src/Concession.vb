@@ -462,7 +462,6 @@ Public NotInheritable Class Concession
         End Set
     End Property
 
-    '! start CR85842
     Friend Property PurchaseType As String
         Get
             Return _PurchaseType
@@ -481,7 +480,6 @@ Public NotInheritable Class Concession
             Return PurchaseType = "G"
         End Get
     End Property
-    '! end CR85842
 
     Public Property LoyaltyRecognitionSequence() As Integer
         Get
@@ -501,7 +499,6 @@ Public NotInheritable Class Concession
         End Set
     End Property
 
-    '! CR76007 Start
     Public Property ItemHOPK() As String
         Get
             Return _ItemHOPK
@@ -510,9 +507,7 @@ Public NotInheritable Class Concession
             _ItemHOPK = value
         End Set
     End Property
-    '! CR76007 End
 
-    'CR80393 PRB0041913
     Public Property GetBarcodeFromVGC() As Boolean
         Get
             Return _GetBarcodeFromVGC
@@ -544,7 +539,6 @@ Public NotInheritable Class Concession
 
     Private _ParentItemId As String
 
-    '! CR76006 Start
     Public Property PackageChildItems As List(Of ConcessionPackageChildItem)
         Get
             Return _PackageChildItems
@@ -556,7 +550,6 @@ Public NotInheritable Class Concession
 
     Private _PackageChildItems As List(Of ConcessionPackageChildItem)
 
-    '! CR76006 End
 
     Public Property ItemDeliveryInfo As ItemDeliveryInfo
         Get
@@ -606,7 +599,6 @@ Public NotInheritable Class Concession
         mnDiscountQty = 0
         msBalanceTypeId = ""
         msRecognitionId = ""
-        'CR85842
         PurchaseType = "B"
 
     End Sub

@@ -180,7 +180,6 @@ Public Class ConcessionData
     End Property
     Private _HeadOfficeItemCode As String
 
-    'CR80393 PRB0041913
     Public Property GetBarcodeFromVGC() As Boolean
         Get
             Return _GetBarcodeFromVGC
@@ -212,7 +211,6 @@ Public Class ConcessionData
     End Property
     Private _ParentHeadOfficeItemCode As String
 
-    '! CR76006 Start
 
     Public Property PackageChildItems() As List(Of ConcessionPackageChildItem)
         Get
@@ -224,7 +222,6 @@ Public Class ConcessionData
     End Property
     Private _PackageChildItems As List(Of ConcessionPackageChildItem)
 
-    '! CR76006 End
 
     Public Property ItemDeliveryInfo() As ItemDeliveryInfo
         Get
@@ -236,7 +233,6 @@ Public Class ConcessionData
     End Property
     Private _ItemDeliveryInfo As ItemDeliveryInfo
 
-    '! CR85842 Start
     Public Property IsGift As Boolean
         Get
             ' True only when PurchaseType is exactly "G"; PurchaseType starts as Nothing, so a new
@@ -262,5 +258,4 @@ Public Class ConcessionData
         End Set
     End Property
     Private _PurchaseType As String
-    '! CR85842 End
 End Class

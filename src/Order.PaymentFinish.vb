@@ -129,7 +129,7 @@ Partial Public Class Order
                         Utility.InitVSSParams(VSSParams)
                         VSSParams.Param1 = PrintTemplate
 
-                        'Send the GetReceiptPrintStream command to get the receipt print data for Print Option 6 introduced ETS R27
+                        'Send the GetReceiptPrintStream command to get the receipt print data for Print Option 6
                         ExpectedPrintItems = SalesServerProxy.ExecVSSCmd(msTransIdTemp, "GetReceiptPrintStream", VSSParams, VSSResponse, Outcome)
                         Select Case ExpectedPrintItems
 

@@ -629,7 +629,6 @@ Partial Public Class Order
                             mnCalrevelBookingNumber = CInt(coParamList(2))
                             mnCalrevelTransNumber = CInt(coParamList(3))
 
-                            ' BUG 28-Feb-2011 - b.3.1.4
                             ' TransactionRef returned no bookinguid error
                             '               The vss proxy returns an extra parameter which is the GUID identifying the booking
                             For i = 4 To coParamList.Count
@@ -643,13 +642,12 @@ Partial Public Class Order
 
                         End If
 
-                        ' CR 7523: Camera integration changes
+                        ' Camera integration changes
                         ' ------------------------------------------------
                         ' For an AlreadyPaid payment we don't need to Pay
                         ' ------------------------------------------------
 
                         If Not PayDataCollection(0).AlreadyPaid Or PayDataCollection(0) Is Nothing Then
-                            ' BUG 7516
                             ' Set up the payment value for next call after GetTransactionRef
                             ' --------------------------------------------------------------
                             Utility.InitVSSParams(Params)
