@@ -33,7 +33,7 @@ BEGIN
 END$$
 
 -- =============================================================================================
--- Job 1: load and save a user's working order
+-- Load and save a user's working order
 -- =============================================================================================
 
 -- Order header of a user (Order.LoadFromDatabase.vb LoadOrder, Order.Cancellation.vb MoveOrderForCancelling,
@@ -569,7 +569,7 @@ BEGIN
 END$$
 
 -- =============================================================================================
--- Jobs 4-8: seats of sessions (online and offline), order history on payment
+-- Seats of sessions (online and offline), order history on payment
 -- =============================================================================================
 
 -- Sets a session's seats available to the value the Sales Server reported (Order.ActionCalrevelPayment.vb).
@@ -990,7 +990,7 @@ BEGIN
 END$$
 
 -- =============================================================================================
--- Jobs 11-12: payment lines, web payment data, temp user ids, print streams
+-- Payment lines, web payment data, temp user ids, print streams
 -- =============================================================================================
 
 -- Adds a payment line before payment; returns its id.

@@ -2,7 +2,7 @@ Imports System.IO
 Imports Calrevel.Connect.WebClient
 
 ''' <summary>
-''' Jobs 1 (TransContinue), 12-20 and 27: what follows a booking, through the order as the web
+''' What follows a booking, and the order's TransContinue, through the order as the web
 ''' site calls it. Bookings are made on session 203, which the other test classes do not book, so
 ''' that the seat counts read here stay theirs.
 ''' </summary>
@@ -57,7 +57,7 @@ Public Class BookingTests
         Return order.GetSessionSeatAvailability(BookingSession, counts, outcome)
     End Function
 
-    ' ---------------------------------------------------------------- jobs 1, 17
+    ' ---------------------------------------------------------------- continuing and cancelling the working order
 
     <Fact>
     Public Sub TransContinueKeepsTheCinemaTransactionAndCancelReleasesItsSeats()
@@ -93,7 +93,7 @@ Public Class BookingTests
         Assert.False(Order.CancelOrderDirect(userId, AppId, ConnectionString, outcome))
     End Sub
 
-    ' ---------------------------------------------------------------- job 12
+    ' ---------------------------------------------------------------- external payment
 
     <Fact>
     Public Sub ExternalPaymentCompletesTheBookingWhenTheGatewayReturns()
@@ -146,7 +146,7 @@ Public Class BookingTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 13
+    ' ---------------------------------------------------------------- gift cards
 
     <Fact>
     Public Sub GiftCardBalanceIsReadFromThePaymentHost()
@@ -159,7 +159,7 @@ Public Class BookingTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 14
+    ' ---------------------------------------------------------------- saved cards
 
     <Fact>
     Public Sub SavedCardIsListedMaskedForThePasswordMemberAndRemoved()
@@ -225,7 +225,7 @@ Public Class BookingTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- jobs 15, 16
+    ' ---------------------------------------------------------------- receipts, print data and pickup, print-at-home tickets
 
     <Fact>
     Public Sub PaidBookingKeepsItsPrintDataAndIsMarkedCollected()
@@ -295,7 +295,7 @@ Public Class BookingTests
         Assert.Contains(pdf.Pages(0).Elements.OfType(Of ceTe.DynamicPDF.PageElements.TextArea)(), Function(t) t.Text = "A1")
     End Sub
 
-    ' ---------------------------------------------------------------- job 18
+    ' ---------------------------------------------------------------- booking history
 
     <Fact>
     Public Sub BookingIsFoundInTheHistoryAndAtTheCinema()
@@ -320,7 +320,7 @@ Public Class BookingTests
         Assert.Equal(10, Order.GetBookingRefundStatus(999999, CinemaId, ClientId, AppId, outcome))
     End Sub
 
-    ' ---------------------------------------------------------------- job 19
+    ' ---------------------------------------------------------------- editing a booking
 
     <Fact>
     Public Sub CallCentreReloadsABookingForEditingAndHoldsItAgainstOthers()
@@ -348,7 +348,7 @@ Public Class BookingTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 20
+    ' ---------------------------------------------------------------- cancelling an unpaid booking
 
     <Fact>
     Public Sub UnpaidBookingIsCancelledOnceAndAPaidOneIsNot()
@@ -369,7 +369,7 @@ Public Class BookingTests
         Assert.Equal(0, Order.GetBookingRefundStatus(paidNumber, CinemaId, ClientId, AppId, outcome))
     End Sub
 
-    ' ---------------------------------------------------------------- job 27
+    ' ---------------------------------------------------------------- group bookings
 
     <Fact>
     Public Sub GroupMemberTakesSeatsFromTheGroupBooking()

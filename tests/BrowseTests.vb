@@ -1,7 +1,7 @@
 Imports Calrevel.Connect.WebClient
 
 ''' <summary>
-''' Jobs 2 and 3: what the web site shows before an order exists, read through DataServices.
+''' What the web site shows before an order exists, read through DataServices.
 ''' </summary>
 Public Class BrowseTests
 

@@ -2,7 +2,7 @@ Imports Calrevel.Connect.WebClient
 Imports Calrevel.Loyalty.Interpreter
 
 ''' <summary>
-''' Jobs 23-25 and 34: the loyalty member's login, upkeep, points and browser session, through the
+''' The loyalty member's login, upkeep, points and browser session, through the
 ''' order as the web site calls it, against the Sales Server stand-in's loyalty desk (the seed
 ''' member of stubs/SalesServer/Loyalty/LoyaltyDesk.vb).
 ''' </summary>

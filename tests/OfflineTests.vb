@@ -7,7 +7,7 @@ Public Class OfflineCollection
 End Class
 
 ''' <summary>
-''' Job 28: the scheduled offline task (OfflineTask.Execute as the task host runs it). It reads its
+''' The scheduled offline task (OfflineTask.Execute as the task host runs it). It reads its
 ''' database from Calrevel.ini, which names the same database as the tests.
 ''' </summary>
 <Collection("Offline")>

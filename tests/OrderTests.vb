@@ -1,7 +1,7 @@
 Imports Calrevel.Connect.WebClient
 
 ''' <summary>
-''' Job 1 and the ticket collection: a user's working order is saved and comes back.
+''' A user's working order is saved and comes back.
 ''' </summary>
 Public Class OrderTests
 

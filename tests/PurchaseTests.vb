@@ -3,7 +3,7 @@ Imports Calrevel.Connect.WebClient.Services.Requests
 Imports Calrevel.SalesServer.Client.Seating
 
 ''' <summary>
-''' Jobs 4-11 and 30: ordering tickets at the Sales Server, changing them, seats, concessions,
+''' Ordering tickets at the Sales Server, changing them, seats, concessions,
 ''' the order value, vouchers and member tickets, payment and the connectivity check.
 ''' </summary>
 Public Class PurchaseTests
@@ -48,7 +48,7 @@ Public Class PurchaseTests
                                            False, Nothing, Nothing, True, outcome)
     End Function
 
-    ' ---------------------------------------------------------------- job 4
+    ' ---------------------------------------------------------------- ordering tickets
 
     <Fact>
     Public Sub OrderedTicketsGetSeatsAndAPriceAtTheCinema()
@@ -60,7 +60,7 @@ Public Class PurchaseTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 5
+    ' ---------------------------------------------------------------- changing tickets and sessions
 
     <Fact>
     Public Sub RemovedTicketsAndCancelledSessionsLeaveOnlyTheRestToPay()
@@ -105,7 +105,7 @@ Public Class PurchaseTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 6
+    ' ---------------------------------------------------------------- seat layout
 
     <Fact>
     Public Sub SeatPlanShowsTheOrdersOwnSeats()
@@ -133,7 +133,7 @@ Public Class PurchaseTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 7
+    ' ---------------------------------------------------------------- seat selection
 
     <Fact>
     Public Sub ChosenSeatsMoveTheTicketsAndAreTakenForOthers()
@@ -154,7 +154,7 @@ Public Class PurchaseTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 8
+    ' ---------------------------------------------------------------- concessions and delivery
 
     <Fact>
     Public Sub ConcessionsAndPostageAddToTheOrderValue()
@@ -175,7 +175,7 @@ Public Class PurchaseTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 9
+    ' ---------------------------------------------------------------- order value and fees
 
     <Fact>
     Public Sub BookingFeeOverrideIsChargedOnceForTheOrder()
@@ -198,7 +198,7 @@ Public Class PurchaseTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 10
+    ' ---------------------------------------------------------------- vouchers and member tickets
 
     <Fact>
     Public Sub VoucherValidationNamesTheVouchersTicketType()
@@ -222,7 +222,7 @@ Public Class PurchaseTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 11
+    ' ---------------------------------------------------------------- payment
 
     <Fact>
     Public Sub PaidBookingGetsItsNumberAndTicketPrintData()
@@ -266,7 +266,7 @@ Public Class PurchaseTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 30
+    ' ---------------------------------------------------------------- connectivity check
 
     <Fact>
     Public Sub ConnectivityCheckOpensATransaction()

@@ -2,7 +2,7 @@ Imports Calrevel.Connect.WebClient
 Imports Calrevel.Connect.WebClient.Services
 
 ''' <summary>
-''' Jobs 21 and 22: refunding a paid booking (Order.QueryBookingRefund / RefundBooking and the
+''' Refunding a paid booking (Order.QueryBookingRefund / RefundBooking and the
 ''' TransactionService over them) and finding transactions, against the stand-ins. Its bookings
 ''' are made on session 202, apart from the other test classes.
 ''' </summary>

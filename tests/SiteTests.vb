@@ -3,7 +3,7 @@ Imports System.IO
 Imports Calrevel.Connect.WebClient
 
 ''' <summary>
-''' Jobs 26, 29, 32 and 33: the web site's member accounts and loyalty links, printable listings,
+''' The web site's member accounts and loyalty links, printable listings,
 ''' workstations and settings, promotions and payment types, read and written through
 ''' DataServices (a new one a call: its methods dispose it when they end).
 ''' </summary>
@@ -137,13 +137,13 @@ Public Class SiteTests
 
 End Class
 
-''' <summary>Job 31 switches logging that is shared by the whole program: it runs alone.</summary>
+''' <summary>Error and trace logging switch what is shared by the whole program: it runs alone.</summary>
 <CollectionDefinition("Logging", DisableParallelization:=True)>
 Public Class LoggingCollection
 End Class
 
 ''' <summary>
-''' Job 31: error and trace logging to the log files (CALREVEL_ROOT/Logs) and to the database.
+''' Error and trace logging to the log files (CALREVEL_ROOT/Logs) and to the database.
 ''' </summary>
 <Collection("Logging")>
 Public Class LoggingTests
