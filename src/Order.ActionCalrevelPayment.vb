@@ -686,9 +686,9 @@ Partial Public Class Order
                             End If
                         Else
                             Utility.ErrorMgr(-1, Outcome, "ActionCalrevelPayment")
-                            ' When activation fails the method returns -15 at once, so neither
-                            ' PaymentFinish nor PaymentClosing runs on this path.
-                            Return -15
+                            ' When activation fails PaymentFinish does not run; PaymentClosing
+                            ' clears the charged payment as for any -15.
+                            Return PaymentClosing(-15, PayDataCollection, sTransId, Outcome)
                         End If
 
                     End If

@@ -116,7 +116,10 @@ Partial Public Class Order
                             If Not ConcessionsAvailableForDiscount.Contains(Concession) Then
                                 For Each row In TicketDiscountData.Tables(0).Rows
                                     If Concession.Item_strItemId = row("Item_strID") Then
-                                        SetLoyaltyPointsDiscountOnConcession(Concession, LtyDisc, row("DiscountR_strRptCode"), row("DiscountR_strPriceOffVariable") = "Y", Nz(row("DiscountR_curPriceOff"), 0), row("DiscountR_strPercVariable") = "Y", Nz(row("DiscountR_curDiscPercent"), 0), Nz(row("DiscountR_curFixedPrice"), 0))
+                                        If SetLoyaltyPointsDiscountOnConcession(Concession, LtyDisc, row("DiscountR_strRptCode"), row("DiscountR_strPriceOffVariable") = "Y", Nz(row("DiscountR_curPriceOff"), 0), row("DiscountR_strPercVariable") = "Y", Nz(row("DiscountR_curDiscPercent"), 0), Nz(row("DiscountR_curFixedPrice"), 0)) = False Then
+                                            Call ErrorMgr(-3, "Discount price is an invalid amount.", "Order.ItemsAvailableForLtyPointsDiscountPayment", Me.msConfigUtilAppName)
+                                            Return False
+                                        End If
                                         ConcessionsAvailableForDiscount.Add(Concession)
                                         ' Only the first matching row is applied to a concession.
                                         Exit For

@@ -167,8 +167,8 @@ Partial Public Class Order
                 ' DATE is the local time of printing in the current culture's long format, not the
                 ' session time.
                 .AddData("DATE", Format(DateTime.Now, "f"))
-                .AddData("TICKETTOTAL", Format(Me.mnTicketValueinCents * 100, "c"))
-                .AddData("CBARTOTAL", Format(Me.mnConcessionValueinCents * 100, "c"))
+                .AddData("TICKETTOTAL", Format(Me.mnTicketValueinCents / 100, "c"))
+                .AddData("CBARTOTAL", Format(Me.mnConcessionValueinCents / 100, "c"))
                 .AddData("BOOKINGSOURCE", msClientClass)
                 .AddData("BOOKINGNUMBER", "0")
 
@@ -228,10 +228,10 @@ Partial Public Class Order
                         .AddData("ITEM", Me.CastCharToOEM(oTicket.Description))
                         .AddData("ITEMALT", Me.CastCharToOEM(oTicket.AltDescription))
 
-                        .AddData("ITEMTOTAL", Me.CastCharToOEM(oTicket.Qty * oTicket.TicketPriceinCents) * 100)
+                        .AddData("ITEMTOTAL", Me.CastCharToOEM(oTicket.Qty * oTicket.TicketPriceinCents / 100))
 
                         .AddData("QTY", Me.CastCharToOEM(oTicket.Qty))
-                        .AddData("UNITPRICE", Me.CastCharToOEM(oTicket.TicketPriceinCents * 100))
+                        .AddData("UNITPRICE", Me.CastCharToOEM(oTicket.TicketPriceinCents / 100))
                     End With
 
                     If bSinglePrintStream Then
@@ -305,8 +305,11 @@ Partial Public Class Order
             Return ""
         Finally
 
-            ' Runs on every exit, including the early returns, so COM references are released even
-            ' when printing is abandoned.
+            ' Runs on every exit, including the early returns, so the cinema reader is closed and COM
+            ' references are released even when printing is abandoned.
+            If Not oCinemaData Is Nothing Then
+                oCinemaData.Close()
+            End If
             If Not oMadPrint Is Nothing Then
                 If Marshal.IsComObject(oMadPrint) Then Marshal.ReleaseComObject(oMadPrint)
                 oMadPrint = Nothing

@@ -162,6 +162,7 @@ Public NotInheritable Class Tickets
         Dim sLoyaltyRecognitionId As String = ""
         Dim sBookingFeeConversionRate As String = ""
         Dim sBookingFeeRecognitionId As String = ""
+        Dim bIsLoyaltyTicketType As Boolean = (Strings.Left(sTicketType, 4) = "LTY|")
 
         ' Package child tickets are created only by the package logic in Add, never through
         ' the public Add overloads.
@@ -187,7 +188,7 @@ Public NotInheritable Class Tickets
             End If
         Next
 
-        If Strings.Left(sTicketType, 4) = "LTY|" Then
+        If bIsLoyaltyTicketType Then
             If Not moParent.Parent.Parent.LoyaltyCheckPointsBalance(sLoyaltyBalanceTypeId) Then
                 Return AddReturn.EXCEEDEDPOINTS
             End If

@@ -179,6 +179,16 @@ Public Class LoyaltyTests
     End Sub
 
     <Fact>
+    Public Sub MemberTicketNeedsEnoughPoints()
+        Dim loyaltyReturn As Integer
+        Using order = NewOrder()
+            Dim session = order.Sessions.Add(SessionId)
+            Assert.Equal(0, order.ValidateLoyaltyMember(JoinNewMember(order).CardNumber, loyaltyReturn, ViaSalesServer, "", ""))
+            Assert.Equal(CInt(Tickets.AddReturn.EXCEEDEDPOINTS), session.Tickets.Add("LTY|" & AdultTicket, 1, AdultPriceCents, False))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PointsDiscountListsTheItemsOfAnOrderWithNoSession()
         Dim loyaltyReturn As Integer
         Using order = NewOrder()
@@ -190,6 +200,24 @@ Public Class LoyaltyTests
             Assert.Empty(tickets)
             Assert.Equal("0001", DirectCast(Assert.Single(concessions), Concession).Item_strItemId)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub PointsDiscountLargerThanTheItemPriceIsRefused()
+        Dim loyaltyReturn As Integer
+        ' 5.00 off the 4.50 soft drink, for points.
+        OfflineTests.Sql("INSERT INTO tblConcessionDiscount (Cinema_strID, DiscountT_strCode, Item_strID, DiscountT_strLoyaltyOnly, DiscountR_strRptCode, DiscountR_curPriceOff) " &
+                         "VALUES (@p0, @p1, @p2, 'Y', @p1, @p3)", CinemaId, "LTYPTS", "0002", 5D)
+        Try
+            Using order = NewOrder()
+                Assert.True(order.Concessions.Add("0002", 1))
+                Dim tickets As ArrayList = Nothing, concessions As ArrayList = Nothing
+                Assert.Equal(0, order.ValidateLoyaltyMember(MemberCard, loyaltyReturn, ViaSalesServer, "", ""))
+                Assert.False(order.ItemsAvailableForLtyPointsDiscountPayment(tickets, concessions))
+            End Using
+        Finally
+            OfflineTests.Sql("DELETE FROM tblConcessionDiscount WHERE Cinema_strID = @p0 AND Item_strID = @p1", CinemaId, "0002")
+        End Try
     End Sub
 
     <Fact>

@@ -21,7 +21,7 @@ Public Class OfflineTests
         Return task
     End Function
 
-    Private Shared Function Sql(text As String, ParamArray values As Object()) As Object
+    Friend Shared Function Sql(text As String, ParamArray values As Object()) As Object
         Using connection As New SqlConnection(ConnectionString), command As New SqlCommand(text, connection)
             For i As Integer = 0 To values.Length - 1
                 command.Parameters.AddWithValue("@p" & i, values(i))

@@ -266,6 +266,19 @@ Public Class PurchaseTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PaymentForAMembershipThatCannotBeActivatedIsVoided()
+        Dim outcome As String = ""
+        Using order = NewOrder()
+            Assert.True(order.Concessions.Add(Popcorn, 1))
+            Assert.Equal(0, order.OrderConcessions(False, outcome))
+            ' No member waits on this order to be activated.
+            order.Concessions(0).IsLoyaltyMembershipActivation = True
+            Dim payment = Card(GoodCard, OrderValue(order))
+            Assert.Equal(-35, Pay(order, payment, outcome))
+        End Using
+    End Sub
+
     ' ---------------------------------------------------------------- connectivity check
 
     <Fact>

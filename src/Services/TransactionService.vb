@@ -65,11 +65,11 @@ Namespace Services
 
             If (mergeTransactions) Then
                 ' Merging removes every prior-day refund transaction from the list, so the entry
-                ' returned is never one of them.
+                ' returned is never one of them, and a list of nothing else gives Nothing.
                 RemoveAndTryMergePriorDayTransactions(transactions)
             End If
 
-            Return transactions.First()
+            Return transactions.FirstOrDefault()
 
         End Function
 
