@@ -172,7 +172,7 @@ Public NotInheritable Class Tickets
 
         ' A leading "LTY|" marks a loyalty ticket type. The prefix is removed before the
         ' lookup, so "LTY|ABC" becomes "ABC".
-        If Strings.Left(sTicketType, 4) = "LTY|" Then
+        If bIsLoyaltyTicketType Then
             sTicketType = Strings.Mid(sTicketType, 5, sTicketType.Length - 4)
             LoyaltyCheckBalanceTypeID(sTicketType, TicketPriceCents, sLoyaltyBalanceTypeId, sLoyaltyRecognitionId, nLoyaltyPointsTotalCost, sBookingFeeConversionRate, sBookingFeeRecognitionId, nRecognitionSequence, IsLoyaltyAdjustedPrice)
         End If
